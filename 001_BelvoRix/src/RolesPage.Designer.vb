@@ -1,0 +1,3 @@
+Partial Public Class RolesPage
+    Inherits GridPage
+End Class
