@@ -103,7 +103,7 @@ Public NotInheritable Class AccountProvisioning
         ' The fixed prefix ensures an uppercase letter, a lowercase letter, a digit and a symbol,
         ' because the hex part holds only digits and A–F. The result is always 36 characters: 4
         ' plus 32 hex digits from 16 random bytes.
-        Return "Aa1!" & Convert.ToHexString(RandomNumberGenerator.GetBytes(16))
+        Return "Aa1!" & BitConverter.ToString(RandomNumberGenerator.GetBytes(16)).Replace("-", "")
     End Function
 
     ''' <summary>Provision a disabled pending account. It cannot sign in until a real

@@ -482,7 +482,7 @@ Friend NotInheritable Class AssetPage : Inherits GridPage
             ' completion is the session's own checklist. Every target starts as "Not recorded",
             ' and the hidden Id column links a grid row back to its asset.
             Dim inventory = UiKit.Table(), completion = New DataTable(), progress As ProgressBar, counts As Label
-            For Each name In {"Id", "Asset tag / serial", "Item", "Custodian", "Condition", "Audit due", "Session result"} : completion.Columns.Add(name) : Next
+            For Each name As String In {"Id", "Asset tag / serial", "Item", "Custodian", "Condition", "Audit due", "Session result"} : completion.Columns.Add(name) : Next
             For Each item In targets
                 completion.Rows.Add(CStr(item("Id")), CStr(item("AssetTag")), CStr(item("ItemName")), CStr(item("AssignedTo")), CStr(item("Condition")), InventoryFormRules.DisplayDate(CStr(item("AuditDue"))), "Not recorded")
             Next
@@ -603,7 +603,7 @@ Friend NotInheritable Class AssetPage : Inherits GridPage
     Private Sub ShowTable(title As String, data As DataTable)
         Using f As New WorkforceForm With {.Text = title, .Size = New Size(1100, 650), .StartPosition = FormStartPosition.CenterParent, .BackColor = UiKit.Background}
             Dim g = UiKit.Table() : UiKit.ConfigureAutoTable(g, data)
-            For Each name In {"Known cost", "Known value"} : If g.Columns.Contains(name) Then g.Columns(name).DefaultCellStyle.Format = "C2"
+            For Each name As String In {"Known cost", "Known value"} : If g.Columns.Contains(name) Then g.Columns(name).DefaultCellStyle.Format = "C2"
             Next
             Dim t = UiKit.Toolbar(DockStyle.Bottom, Nothing), e = UiKit.Button("Export report", False, 140)
             AddHandler e.Click, Sub()

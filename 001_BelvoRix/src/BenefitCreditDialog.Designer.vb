@@ -12,7 +12,7 @@ Partial Friend NotInheritable Class BenefitCreditDialog
     Private creditScrollPanel As Panel
     Private creditGrid As TableLayoutPanel
     Private footer As TableLayoutPanel
-    Private reason As TextBox
+    Private reason As CueTextBox
     Private apply As Button
     Private cancel As Button
     Private reset As Button
@@ -29,7 +29,7 @@ Partial Friend NotInheritable Class BenefitCreditDialog
         creditScrollPanel = New Panel()
         creditGrid = New TableLayoutPanel()
         footer = New TableLayoutPanel()
-        reason = New TextBox()
+        reason = New CueTextBox()
         apply = New Button()
         cancel = New Button()
         reset = New Button()

@@ -74,7 +74,7 @@ Partial Friend NotInheritable Class BenefitCreditDialog
         refreshTotal()
         AddHandler reason.TextChanged, Sub() apply.Enabled = inputs.Values.Any(Function(n) n.Value > 0D) AndAlso reason.Text.Trim() <> ""
         AddHandler reset.Click, Sub()
-                                    For Each input In inputs.Values
+                                    For Each input As NumericUpDown In inputs.Values
                                         ' Each reset raises ValueChanged, which refreshes the
                                         ' projections, the total and the apply button.
                                         input.Value = 0D

@@ -172,7 +172,7 @@ Public NotInheritable Class CommunicationPage
         AddHandler forward.Click, Sub() ReplySelected(True)
         ' Each entry is "button label|store action"; Restore sends "Active", and ChangeMail picks
         ' its confirmation toast from the action part.
-        For Each command In {"Star|Star", "Archive|Archive", "Trash|Trash", "Restore|Active", "Unread|Unread"}
+        For Each command As String In {"Star|Star", "Archive|Archive", "Trash|Trash", "Restore|Active", "Unread|Unread"}
             Dim pair = command.Split("|"c) : Dim commandButton = UiKit.Button(pair(0), False, 83) : actions.Controls.Add(commandButton)
             AddHandler commandButton.Click, Sub() ChangeMail(pair(1))
         Next
@@ -472,7 +472,7 @@ Public NotInheritable Class CommunicationPage
                 recipients.Controls.Add(UiKit.Label("Subject", 11, True, Nothing), 0, 1) : recipients.Controls.Add(subjectInput, 1, 1)
 
                 Dim bodyHost As New WorkforceSurface With {.Dock = DockStyle.Fill, .BackColor = Color.White, .Padding = New Padding(14)}
-                Dim bodyText As New TextBox With {.Dock = DockStyle.Fill, .Multiline = True, .ScrollBars = ScrollBars.Vertical, .Font = UiKit.F(12, False), .MaxLength = 8000, .PlaceholderText = "Write your internal message…", .BorderStyle = BorderStyle.None, .AcceptsReturn = True}
+                Dim bodyText As New CueTextBox With {.Dock = DockStyle.Fill, .Multiline = True, .ScrollBars = ScrollBars.Vertical, .Font = UiKit.F(12, False), .MaxLength = 8000, .PlaceholderText = "Write your internal message…", .BorderStyle = BorderStyle.None, .AcceptsReturn = True}
                 ' MaxLength does not limit text set from code, so a long quoted body is cut to
                 ' 8000 characters here to match the typing limit.
                 bodyText.Text = initialBody.Substring(0, Math.Min(8000, initialBody.Length))

@@ -17,7 +17,9 @@ Friend Module ConnectionStatus
         Dim manager As Object = Nothing
         Try
             ' Creates the COM object for this CLSID and reads its IsConnectedToInternet property
-            ' by late binding, so no interop types are needed.
+            ' by late binding, so no interop types are needed. Elsewhere (Mono) creating the COM
+            ' object aborts the process instead of throwing, so it is not attempted.
+            If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Throw New PlatformNotSupportedException()
             manager = Activator.CreateInstance(Type.GetTypeFromCLSID(New Guid("DCB00C01-570F-4A9B-8D69-199FDBA5723B"), True))
             externalValue = If(CBool(manager.GetType().InvokeMember("IsConnectedToInternet", Reflection.BindingFlags.GetProperty, Nothing, manager, Nothing)), "Connected", "Disconnected")
         Catch ex As Exception

@@ -59,7 +59,7 @@ Friend Module DataReset
                         ' Captures the highest notification Id before the deletes. If the
                         ' table is empty, COALESCE gives 0.
                         Dim retainNotification = CLng(Database.Scalar(c, "SELECT COALESCE(MAX(Id),0) FROM UserNotifications"))
-                        For Each table In {"WorkforceShifts", "WorkforcePublishedShifts", "WorkforceDayStatuses", "WorkforceTemporarySquads", "WorkforceOpenShifts", "WorkforceEvents", "WorkforcePublishedDays", "VacantRosterSlots", "ScheduleRefreshQueue"}
+                        For Each table As String In {"WorkforceShifts", "WorkforcePublishedShifts", "WorkforceDayStatuses", "WorkforceTemporarySquads", "WorkforceOpenShifts", "WorkforceEvents", "WorkforcePublishedDays", "VacantRosterSlots", "ScheduleRefreshQueue"}
                             Database.Execute(c, "DELETE FROM " & table)
                         Next
                         ' Only notifications with an Id above the captured value are removed;
@@ -69,7 +69,7 @@ Friend Module DataReset
                         ' not deleted.
                         Database.Execute(c, "UPDATE ScheduleMailOutbox SET Status='Superseded',Detail='Administrative schedule reset' WHERE PeriodStart<>'' AND Status IN ('Pending','Failed')")
                     ElseIf item = Modules(1) Then
-                        For Each table In {"OperationsFormAnswers", "OperationsTaskForms", "OperationsActivity", "OperationsTasks"}
+                        For Each table As String In {"OperationsFormAnswers", "OperationsTaskForms", "OperationsActivity", "OperationsTasks"}
                             Database.Execute(c, "DELETE FROM " & table)
                         Next
                         ' Operations signatures are deactivated rather than deleted.
@@ -78,13 +78,13 @@ Friend Module DataReset
                         Database.Execute(c, "DELETE FROM OnboardingResponse")
                         Database.Execute(c, "UPDATE FormSignatures SET Active=0 WHERE FormKind='Onboarding'")
                     ElseIf item = Modules(3) Then
-                        For Each table In {"MailboxState", "MailDrafts", "InternalMessages"}
+                        For Each table As String In {"MailboxState", "MailDrafts", "InternalMessages"}
                             Database.Execute(c, "DELETE FROM " & table)
                         Next
                     ElseIf item = Modules(4) Then
                         ' Clearing is refused while any outbox row is still marked Sending.
                         If CLng(Database.Scalar(c, "SELECT count(*) FROM ScheduleMailOutbox WHERE Status='Sending'")) > 0 Then Throw New InvalidOperationException("Wait for email delivery to finish before clearing notifications.")
-                        For Each table In {"ScheduleRefreshQueue", "ScheduleMailOutbox", "UserNotifications"}
+                        For Each table As String In {"ScheduleRefreshQueue", "ScheduleMailOutbox", "UserNotifications"}
                             Database.Execute(c, "DELETE FROM " & table)
                         Next
                     ElseIf item = Modules(5) Then
@@ -104,7 +104,7 @@ Friend Module DataReset
                         Database.Execute(c, "UPDATE FormSignatures SET Active=0 WHERE FormKind='Leave' AND RecordId IN (SELECT Id FROM WorkforceLeaveRequests WHERE Status='Pending' AND NOT EXISTS(SELECT 1 FROM WorkforceLeaveLinks WHERE RequestId=WorkforceLeaveRequests.Id) AND NOT EXISTS(SELECT 1 FROM WorkforceUnpaidDays WHERE RequestId=WorkforceLeaveRequests.Id))")
                         Database.Execute(c, "DELETE FROM WorkforceLeaveRequests WHERE Status='Pending' AND NOT EXISTS(SELECT 1 FROM WorkforceLeaveLinks WHERE RequestId=WorkforceLeaveRequests.Id) AND NOT EXISTS(SELECT 1 FROM WorkforceUnpaidDays WHERE RequestId=WorkforceLeaveRequests.Id)")
                     ElseIf item = Modules(8) Then
-                        For Each table In {"SupportReplyFiles", "SupportWaitingTech", "SupportTicketNumbers", "SupportReplies", "SupportTickets"}
+                        For Each table As String In {"SupportReplyFiles", "SupportWaitingTech", "SupportTicketNumbers", "SupportReplies", "SupportTickets"}
                             Database.Execute(c, "DELETE FROM " & table)
                         Next
                     ElseIf item = Modules(9) Then

@@ -102,7 +102,7 @@ Friend NotInheritable Class MailRelaySettings
                 ' sized from the ciphertext.
                 Dim passwordBytes(cipherBytes.Length - 1) As Byte
                 Try
-                    Using aes As New System.Security.Cryptography.AesGcm(key, 16)
+                    Using aes As New AesGcm(key, 16)
                         ' An altered ciphertext, nonce or tag makes Decrypt throw, so loading
                         ' fails instead of yielding a wrong password.
                         aes.Decrypt(Convert.FromBase64String(settings.Nonce), cipherBytes, Convert.FromBase64String(settings.Tag), passwordBytes)
@@ -111,8 +111,8 @@ Friend NotInheritable Class MailRelaySettings
                 Finally
                     ' Runs whether or not decryption succeeds, clearing the raw key and plaintext
                     ' bytes. The decoded Password string itself is not cleared.
-                    Security.Cryptography.CryptographicOperations.ZeroMemory(key)
-                    Security.Cryptography.CryptographicOperations.ZeroMemory(passwordBytes)
+                    CryptographicOperations.ZeroMemory(key)
+                    CryptographicOperations.ZeroMemory(passwordBytes)
                 End Try
             End If
             Return settings
@@ -172,13 +172,13 @@ Friend NotInheritable Class MailRelaySettings
         If Authentication = "Username / password" AndAlso Password <> "" Then
             ' Each save uses a fresh 256-bit key and 96-bit nonce. The key is never written
             ' directly, only the form returned by WindowsVaultKey.Wrap.
-            Dim key = System.Security.Cryptography.RandomNumberGenerator.GetBytes(32)
-            Dim nonceBytes = System.Security.Cryptography.RandomNumberGenerator.GetBytes(12)
+            Dim key = RandomNumberGenerator.GetBytes(32)
+            Dim nonceBytes = RandomNumberGenerator.GetBytes(12)
             Dim passwordBytes = Encoding.UTF8.GetBytes(Password)
             Dim cipherBytes(passwordBytes.Length - 1) As Byte
             Dim tagBytes(15) As Byte
             Try
-                Using aes As New System.Security.Cryptography.AesGcm(key, 16)
+                Using aes As New AesGcm(key, 16)
                     aes.Encrypt(nonceBytes, passwordBytes, cipherBytes, tagBytes)
                 End Using
                 WrappedKey = Convert.ToBase64String(WindowsVaultKey.Wrap(key, ""))
@@ -186,8 +186,8 @@ Friend NotInheritable Class MailRelaySettings
                 Nonce = Convert.ToBase64String(nonceBytes)
                 Tag = Convert.ToBase64String(tagBytes)
             Finally
-                Security.Cryptography.CryptographicOperations.ZeroMemory(key)
-                Security.Cryptography.CryptographicOperations.ZeroMemory(passwordBytes)
+                CryptographicOperations.ZeroMemory(key)
+                CryptographicOperations.ZeroMemory(passwordBytes)
             End Try
         End If
         SyncLock Gate
@@ -197,7 +197,7 @@ Friend NotInheritable Class MailRelaySettings
             Dim temporary = SettingsPath & "." & Guid.NewGuid().ToString("N") & ".tmp"
             Try
                 File.WriteAllText(temporary, JsonSerializer.Serialize(Me))
-                File.Move(temporary, SettingsPath, True)
+                If File.Exists(SettingsPath) Then File.Replace(temporary, SettingsPath, Nothing) Else File.Move(temporary, SettingsPath)
             Finally
                 ' Removes the temporary file only when the move did not happen.
                 If File.Exists(temporary) Then File.Delete(temporary)
@@ -256,7 +256,7 @@ Friend NotInheritable Class MailRelaySettings
             Dim text = current.Message
             ' Strips the password from any server or library message. The emptiness check is
             ' required because String.Replace throws on an empty search string.
-            If Not String.IsNullOrEmpty(Password) Then text = text.Replace(Password, "[redacted]", StringComparison.Ordinal)
+            If Not String.IsNullOrEmpty(Password) Then text = text.Replace(Password, "[redacted]")
             If TypeOf current Is SmtpException Then text = "SMTP " & CType(current, SmtpException).StatusCode.ToString() & ": " & text
             If TypeOf current Is System.Net.Sockets.SocketException Then text = "Network " & CType(current, System.Net.Sockets.SocketException).SocketErrorCode.ToString() & ": " & text
             parts.Add(text)

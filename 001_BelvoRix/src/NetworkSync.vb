@@ -77,6 +77,10 @@ Friend NotInheritable Class NetworkSync
             networkAvailable = drive.DriveType = IO.DriveType.Network AndAlso drive.IsReady
         Catch ex As IO.IOException
             networkAvailable = False
+        Catch ex As ArgumentException
+            ' No drive letters (Mono): a folder of the share's name in the working directory
+            ' stands in for the mapped drive.
+            networkAvailable = IO.Directory.Exists(ShareFolder)
         End Try
         If Not networkAvailable Then
             ' A committed workstation never falls back to local records.
@@ -283,7 +287,7 @@ Friend NotInheritable Class NetworkSync
     ''' </summary>
     Private Shared Function HashFile(filename As String) As String
         Using file As New IO.FileStream(filename, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read Or IO.FileShare.Delete)
-            Return Convert.ToHexString(Security.Cryptography.SHA256.HashData(file))
+            Return BitConverter.ToString(SHA256.HashData(file)).Replace("-", "")
         End Using
     End Function
 

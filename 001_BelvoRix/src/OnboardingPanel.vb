@@ -801,7 +801,7 @@ Friend NotInheritable Class OnboardingPanel
                 End If
                 syncingPasswordEditors = True
                 Try
-                    For Each editor In passwordEditors(slot)
+                    For Each editor As TextBox In passwordEditors(slot)
                         If editor IsNot input AndAlso editor.Text <> input.Text Then editor.Text = input.Text
                     Next
                 Finally
@@ -825,7 +825,7 @@ Friend NotInheritable Class OnboardingPanel
                               If MessageBox.Show(Me,
                                   "Remove this stored credential from the protected vault? Historical backups may retain it.",
                                   "Remove password", MessageBoxButtons.YesNo,
-                                  MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes AndAlso
+                                  MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) = System.Windows.Forms.DialogResult.Yes AndAlso
                                   AllowWrite() Then
                                   PersonnelFiles.SaveOnboardingCredential(session, emp, slot, "", saved)
                                   passwordDrafts.Remove(slot)
@@ -869,7 +869,7 @@ Friend NotInheritable Class OnboardingPanel
         If MessageBox.Show(Me,
             "Reveal this employee credential? This access is recorded in the audit log.",
             "Protected credential", MessageBoxButtons.YesNo,
-            MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) <> Windows.Forms.DialogResult.Yes Then Exit Sub
+            MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) <> System.Windows.Forms.DialogResult.Yes Then Exit Sub
         Dim password = PersonnelFiles.ReadOnboardingCredential(session, emp, slot)
         Using dialog As New WorkforceForm With {
             .Text = "Protected credential",
@@ -1130,7 +1130,7 @@ Friend NotInheritable Class OnboardingPanel
         If HasPendingChanges Then
             If MessageBox.Show(Me, "Save unsaved onboarding fields before printing?",
                 "Print personnel record", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <>
-                Windows.Forms.DialogResult.Yes Then Exit Sub
+                System.Windows.Forms.DialogResult.Yes Then Exit Sub
             SavePending()
         End If
         ' Always reloads, so the printout reflects the stored data even when there was nothing to

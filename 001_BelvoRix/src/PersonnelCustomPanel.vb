@@ -165,7 +165,7 @@ Friend NotInheritable Class PersonnelCustomPanel
                 ' on its own form.
                 AddHandler editForm.Click, Sub() Guard(Sub() DesignForm(rows))
                 Dim deleteForm = UiKit.Button("Delete form", False, 120) : editActions.Add(deleteForm) : bar.Controls.Add(deleteForm)
-                AddHandler deleteForm.Click, Sub() Guard(Sub() DeleteForm(rows))
+                AddHandler deleteForm.Click, Sub() Guard(Sub() Me.DeleteForm(rows))
             End If
 
             Dim scrollHost As New Panel With {.Dock = DockStyle.Fill, .AutoScroll = True, .BackColor = UiKit.Background}

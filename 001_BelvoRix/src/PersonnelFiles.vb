@@ -231,12 +231,12 @@ Public NotInheritable Class PersonnelFiles
     ''' <summary>
     ''' Loads the data key for this session, creating it on first use by an administrator. Errors
     ''' never escape: any failure locks the vault and stores the message for ProtectionStatus.
-    ''' Callers learn the outcome from ProtectionStatus or from DemandKey.
+    ''' Returns whether the key is loaded; ProtectionStatus tells why when it is not.
     ''' </summary>
-    Public Shared Sub TryAutomaticVault(ByVal s As UserSession)
+    Public Shared Function TryAutomaticVault(ByVal s As UserSession) As Boolean
         ' A repeat call for the same session returns at once. A different session forces a reload,
         ' because DemandKey requires keySession to match.
-        If vaultKey IsNot Nothing AndAlso keySession = s.Id Then Return
+        If vaultKey IsNot Nothing AndAlso keySession = s.Id Then Return True
         ' Locking first means a failed attempt leaves no key from an earlier session behind.
         LockVault() : automaticProblem = "" : Dim candidate() As Byte = Nothing
         Try
@@ -330,7 +330,8 @@ Public NotInheritable Class PersonnelFiles
         Finally
             If candidate IsNot Nothing Then CryptographicOperations.ZeroMemory(candidate)
         End Try
-    End Sub
+        Return vaultKey IsNot Nothing
+    End Function
     ''' <summary>
     ''' Checks a passphrase against the 64-byte key-info file: a 32-byte salt, then a 32-byte
     ''' verifier. PBKDF2-SHA256 with 600,000 iterations derives a 32-byte key. An HMAC of a fixed

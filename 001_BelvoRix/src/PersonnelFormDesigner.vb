@@ -319,7 +319,7 @@ Friend NotInheritable Class PersonnelFormDesigner
     Private Sub AddField(copy As Boolean)
         If fields.Count >= 100 OrElse (copy AndAlso selected Is Nothing) Then Exit Sub
         Dim field As New PersonnelFieldLayout
-        If Not copy AndAlso quickType.SelectedItem IsNot Nothing Then field.InputKind = [Enum].Parse(Of PersonnelInputKind)(quickType.Text)
+        If Not copy AndAlso quickType.SelectedItem IsNot Nothing Then field.InputKind = CType([Enum].Parse(GetType(PersonnelInputKind), quickType.Text), PersonnelInputKind)
         If copy Then
             field.Label = selected.Label & " (copy)"
             field.InputKind = selected.InputKind
@@ -437,7 +437,7 @@ Friend NotInheritable Class PersonnelFormDesigner
     ''' </summary>
     Private Sub WireDrag(f As PersonnelFieldLayout, card As PersonnelFieldCard)
         AddHandler card.Click, Sub() SelectField(f)
-        For Each handle In New Control() {card.Heading, card.ResizeGrip}
+        For Each handle As Control In New Control() {card.Heading, card.ResizeGrip}
             ' Per-iteration copies for the closures; whether a handle resizes is fixed when it is
             ' wired.
             Dim movingHandle As Control = handle, resizing As Boolean = movingHandle Is card.ResizeGrip

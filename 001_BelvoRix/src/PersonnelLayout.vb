@@ -71,12 +71,12 @@ Friend NotInheritable Class PersonnelFieldLayout
     ''' never empty.
     ''' </summary>
     Public Sub ClampBounds()
-        Width = Math.Clamp(Width, 160, 1600)
+        Width = Math.Max(160, Math.Min(1600, Width))
         ' The minimum height is 112 for Multiline and 88 for every other kind. The maximum is 600
         ' for all kinds.
-        Height = Math.Clamp(Height, If(InputKind = PersonnelInputKind.Multiline, 112, 88), 600)
-        X = Math.Clamp(X, 0, 1800 - Width)
-        Y = Math.Clamp(Y, 0, 60000 - Height)
+        Height = Math.Max(If(InputKind = PersonnelInputKind.Multiline, 112, 88), Math.Min(600, Height))
+        X = Math.Max(0, Math.Min(1800 - Width, X))
+        Y = Math.Max(0, Math.Min(60000 - Height, Y))
     End Sub
     ''' <summary>
     ''' Returns an empty list for a null array.
@@ -146,7 +146,7 @@ Friend NotInheritable Class PersonnelFieldCard
         definition = f : BackColor = Color.White : BorderStyle = BorderStyle.FixedSingle : SetBounds(f.X, f.Y, f.Width, f.Height)
         Heading = UiKit.Label(f.Label & If(f.Required, " *", ""), 10, True, UiKit.Forest) : Heading.AutoSize = False : Heading.AutoEllipsis = True : Heading.BackColor = UiKit.Mint : Heading.TextAlign = ContentAlignment.MiddleLeft : Controls.Add(Heading)
         If f.Kind = "AssetIssue" Then
-            Dim box As New TextBox With {.Text = value, .ReadOnly = True, .PlaceholderText = "Click to issue asset (authorized users)", .Font = UiKit.F(10, False), .BackColor = Color.FromArgb(242, 233, 251), .Cursor = Cursors.Hand}
+            Dim box As New CueTextBox With {.Text = value, .ReadOnly = True, .PlaceholderText = "Click to issue asset (authorized users)", .Font = UiKit.F(10, False), .BackColor = Color.FromArgb(242, 233, 251), .Cursor = Cursors.Hand}
             AnswerControl = box
         ElseIf f.Kind = "List" OrElse f.Kind = "Yes/No" Then
             Dim box = UiKit.Combo(220)
@@ -159,7 +159,7 @@ Friend NotInheritable Class PersonnelFieldCard
             If Not box.Items.Contains(value) Then box.Items.Add(value)
             box.SelectedItem = value : AnswerControl = box
         Else
-            Dim box As New TextBox With {.Text = value, .Multiline = (f.Kind = "Multiline"), .MaxLength = 4000, .Font = UiKit.F(10, False), .BorderStyle = BorderStyle.FixedSingle, .PlaceholderText = If(f.Placeholder <> "", f.Placeholder, If(f.Kind = "Date", "YYYY-MM-DD", "")), .ScrollBars = If(f.Kind = "Multiline", ScrollBars.Vertical, ScrollBars.None)}
+            Dim box As New CueTextBox With {.Text = value, .Multiline = (f.Kind = "Multiline"), .MaxLength = 4000, .Font = UiKit.F(10, False), .BorderStyle = BorderStyle.FixedSingle, .PlaceholderText = If(f.Placeholder <> "", f.Placeholder, If(f.Kind = "Date", "YYYY-MM-DD", "")), .ScrollBars = If(f.Kind = "Multiline", ScrollBars.Vertical, ScrollBars.None)}
             AnswerControl = box
         End If
         AnswerControl.Enabled = Not design : Controls.Add(AnswerControl)

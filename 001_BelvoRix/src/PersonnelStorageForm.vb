@@ -68,7 +68,7 @@ Friend NotInheritable Class PersonnelStorageForm : Inherits WorkforceForm
         AddHandler unlockPassphrase.Click,Sub()
             ' The passphrase is cleared only after UnlockVault returns; if it throws, the text
             ' stays so the user can correct it, and the error is shown.
-            Try : PersonnelFiles.UnlockVault(s,pass.Text) : pass.Clear() : repeat.Clear() : DialogResult=DialogResult.OK : Close() : Catch ex As Exception : UiKit.ErrorBox(ex) : End Try
+            Try : PersonnelFiles.UnlockVault(s,pass.Text,False) : pass.Clear() : repeat.Clear() : DialogResult=DialogResult.OK : Close() : Catch ex As Exception : UiKit.ErrorBox(ex) : End Try
         End Sub
         Controls.Add(p)
     End Sub

@@ -171,12 +171,12 @@ Partial Public NotInheritable Class PlannerPage
             Dim endLabel As Control = UiKit.Label("END DATE (INCLUSIVE)", 9, True, Nothing) : endLabel.Location = New Point(242, 147)
             Dim noteLabel As Control = UiKit.Label("No shift times or payroll hours are entered." & Environment.NewLine & "Saved statuses are immediately visible to employees.", 9, False, UiKit.Muted) : noteLabel.Location = New Point(24, 217)
             Dim saveButton As Control = UiKit.Button("Save status", True, 150) : saveButton.Location = New Point(286, 282)
-            ' The range passed to SaveDayStatusBatch includes both dates. DialogResult is set only
+            ' The range passed to SetDayStatus includes both dates. DialogResult is set only
             ' after a successful save, so a failed save shows the error and leaves the dialog
             ' open.
             AddHandler saveButton.Click, Sub()
                                              Try
-                                                 WorkforceStore.SaveDayStatusBatch(session, CLng(employeeBox.SelectedValue), statusBox.Text, fromPicker.Value.Date, toPicker.Value.Date, False)
+                                                 WorkforceStore.SetDayStatus(session, CLng(employeeBox.SelectedValue), fromPicker.Value.Date, toPicker.Value.Date, statusBox.Text)
                                                  shell.DialogResult = DialogResult.OK
                                              Catch ex As Exception : UiKit.ErrorBox(ex) : End Try
                                          End Sub
@@ -304,8 +304,8 @@ Partial Public NotInheritable Class PlannerPage
                 content.Controls.AddRange(New Control() {UiKit.Label("Badge / DSN", 10, True, Nothing), badge, UiKit.Label("Division", 10, True, Nothing), divisionChoice, UiKit.Label("Squad", 10, True, Nothing), squadChoice, save})
                 AddHandler save.Click, Sub()
                                            ' "Unassigned" is saved as an empty squad. The dialog
-                                           ' closes only after AddVacantEmployee succeeds.
-                                           Try : WorkforceStore.AddVacantEmployee(session, badge.Text, divisionChoice.Text, If(squadChoice.Text = "Unassigned", "", squadChoice.Text)) : shell.DialogResult = DialogResult.OK :
+                                           ' closes only after VacantRoster.Add succeeds.
+                                           Try : VacantRoster.Add(session, badge.Text, divisionChoice.Text, If(squadChoice.Text = "Unassigned", "", squadChoice.Text), first) : shell.DialogResult = DialogResult.OK :
                                            Catch ex As Exception : UiKit.ErrorBox(ex) : End Try
                                        End Sub
                 shell.Controls.Add(content)

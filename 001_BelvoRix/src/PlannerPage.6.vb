@@ -432,7 +432,7 @@ Partial Public NotInheritable Class PlannerPage
         If data Is Nothing OrElse Not data.GetDataPresent(DataFormats.UnicodeText) Then Return Nothing
         Dim value = TryCast(data.GetData(DataFormats.UnicodeText), String)
         If value Is Nothing OrElse Not value.StartsWith("TALRENO_SHIFT|", StringComparison.Ordinal) Then Return Nothing
-        Dim parts = value.Split("|"c, 8)
+        Dim parts = value.Split({"|"c}, 8)
         Dim id As Long, dayOffset As Integer
         ' The id must be zero or more and the day offset 0 or 1; any parse failure rejects the
         ' whole payload.

@@ -160,7 +160,7 @@ Partial Public NotInheritable Class PlannerPage
                 Dim parts = CStr(grid.Rows(e.RowIndex).Cells(0).Value).Split({Environment.NewLine}, StringSplitOptions.None)
                 ' Initials are the upper-cased first letters of the first two words of line one,
                 ' so "ana maria lopes" gives "AM".
-                Dim initials = String.Concat(parts(0).Split(" "c, StringSplitOptions.RemoveEmptyEntries).Take(2).Select(Function(v) v.Substring(0, 1).ToUpperInvariant()))
+                Dim initials = String.Concat(parts(0).Split({" "c}, StringSplitOptions.RemoveEmptyEntries).Take(2).Select(Function(v) v.Substring(0, 1).ToUpperInvariant()))
                 Dim badgeLeft = e.CellBounds.X + 12, badgeTop = e.CellBounds.Y + 11 : Dim textFlags = TextFormatFlags.VerticalCenter Or TextFormatFlags.SingleLine Or TextFormatFlags.NoPrefix Or TextFormatFlags.EndEllipsis Or TextFormatFlags.PreserveGraphicsClipping
                 If e.RowIndex = contextRow Then
                     Using selection As New SolidBrush(UiKit.TableSelection)

@@ -49,7 +49,7 @@ Partial Public NotInheritable Class PlannerPage
         Reload()
     End Sub
 
-    Private Sub Publish(sender As Object, e As EventArgs)
+    Private Sub PublishSchedule(sender As Object, e As EventArgs)
         Try
 
             If MessageBox.Show(Me, "Publish the entire selected pay period to all employees in your authorized scope? Draft additions, changes and removals will become visible.", "Publish schedule", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return

@@ -24,6 +24,8 @@ Partial Public NotInheritable Class PlannerPage
     Private ReadOnly squadBox As ComboBox
     Private ReadOnly metrics As Label
     Private ReadOnly publish As Button
+    Private ReadOnly assist As WorkforceSurface
+    Private Shadows ReadOnly layout As TableLayoutPanel
     Private noticeButton As WorkforceButton
     Private ReadOnly pasteBanner As FlowLayoutPanel
     Private ReadOnly pasteMessage As Label
@@ -56,4 +58,10 @@ Partial Public NotInheritable Class PlannerPage
     ''' cannot change while the page stays open.
     ''' </summary>
     Private ReadOnly canEdit As Boolean
+
+    ''' <summary>Shows or hides the assistant column beside the grid.</summary>
+    Private Sub ShowAssistant(sender As Object, e As EventArgs)
+        assist.Visible = Not assist.Visible
+        layout.ColumnStyles(1).Width = If(assist.Visible, assist.Width + assist.Margin.Horizontal, 0)
+    End Sub
 End Class

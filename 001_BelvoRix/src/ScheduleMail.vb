@@ -149,7 +149,7 @@ Friend NotInheritable Class ScheduleMail
         ' The key is the hex SHA-256 of body, signature and snapshot JSON together, so any
         ' rendered change gives a new key, and an identical rendering reproduces the previous
         ' one.
-        Dim body = sb.ToString(), sigText = sig.ToString(), snapshotKey = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(body & sigText & snapJson)))
+        Dim body = sb.ToString(), sigText = sig.ToString(), snapshotKey = BitConverter.ToString(SHA256.HashData(Encoding.UTF8.GetBytes(body & sigText & snapJson))).Replace("-", "")
         Dim subject = $"TALRENO Workforce – Published schedule {first:MM-dd-yyyy} – {last:MM-dd-yyyy}"
         ' This reads the newest entry for this employee and exact period, whatever its status.
         Dim old = Database.Table(c, "SELECT Recipient,SnapshotKey FROM ScheduleMailOutbox WHERE EmployeeId=@e AND PeriodStart=@a AND PeriodEnd=@b ORDER BY Id DESC LIMIT 1", "@e", emp, "@a", Database.Iso(first), "@b", Database.Iso(last))

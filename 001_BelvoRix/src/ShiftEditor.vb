@@ -268,7 +268,7 @@ Friend NotInheritable Class ShiftEditor
             ' The weekday headers start at first's weekday. Each header takes 55 + 4 = 59 pixels,
             ' the same as a date button, so the headers line up with the date rows: seven fit in
             ' 413 of the panel's 418 pixels.
-            For weekday = 0 To 6
+            For weekday As Integer = 0 To 6
                 Dim dayName = first.AddDays(weekday).ToString("ddd")
                 Dim headerLabel = UiKit.Label(dayName, 8, True, UiKit.Muted)
                 headerLabel.AutoSize = False

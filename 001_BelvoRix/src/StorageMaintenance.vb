@@ -152,7 +152,7 @@ Friend NotInheritable Class StorageMaintenance
     Private Shared Function Digest(filename As String) As String
         ' Shares read and delete access, so other readers are not blocked while the hash is taken.
         Using stream As New FileStream(filename, FileMode.Open, FileAccess.Read, FileShare.Read Or FileShare.Delete)
-            Return Convert.ToHexString(SHA256.HashData(stream))
+            Return BitConverter.ToString(SHA256.HashData(stream)).Replace("-", "")
         End Using
     End Function
 

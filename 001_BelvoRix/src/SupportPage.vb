@@ -326,7 +326,7 @@ Public NotInheritable Class SupportPage
                                                           .WrapContents = False, .BackColor = UiKit.Background,
                                                           .Padding = New Padding(8)}
                 Dim replyFrame As New WorkforceSurface With {.Dock = DockStyle.Fill, .BackColor = Color.White, .Padding = New Padding(12)}
-                Dim reply As New TextBox With {.Dock = DockStyle.Fill, .Multiline = True}
+                Dim reply As New CueTextBox With {.Dock = DockStyle.Fill, .Multiline = True}
                 reply.MaxLength = 8000 : reply.PlaceholderText = "Write a reply…" : reply.ScrollBars = ScrollBars.Vertical
                 reply.BorderStyle = BorderStyle.None : reply.Font = UiKit.F(11)
                 ' files and fileList.Items are kept in the same order, so one index removes a file

@@ -201,7 +201,7 @@ Public NotInheritable Class SupportStore
     ''' </summary>
     Private Shared Sub AssignNumber(c As SqliteConnection, id As Long, year As Integer)
         Database.Execute(c, "INSERT OR IGNORE INTO SupportTicketSequence(TicketYear,NextNumber) VALUES(@y,@n)", "@y", year, "@n",
-                         System.Security.Cryptography.RandomNumberGenerator.GetInt32(100000, 500000))
+                         RandomNumberGenerator.GetInt32(100000, 500000))
         Dim n = CLng(Database.Scalar(c, "SELECT NextNumber FROM SupportTicketSequence WHERE TicketYear=@y", "@y", year))
         ' Six digits hold at most 999999, so the year's sequence stops there rather than producing
         ' a seven-digit number.

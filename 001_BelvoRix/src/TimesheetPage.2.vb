@@ -153,13 +153,12 @@ Partial Public NotInheritable Class TimesheetPage
             grid.Columns(columnName).Visible = False
         Next
 
-        AddHandler grid.MouseWheel, AddressOf GridMouseWheel
         AddHandler grid.CellMouseClick, AddressOf BeginSingleClickEdit
         AddHandler grid.KeyDown, AddressOf ClearSelectedCell
         AddHandler grid.CellParsing, AddressOf ParseBlankEntry
         AddHandler grid.CellEndEdit, AddressOf UpdateTotal
-        ' Two CellMouseDown handlers are attached: QuickPick here and NoteFocusedGridCell below.
-        ' They run in the order they were added.
+        ' Two CellMouseDown handlers are attached: QuickPick here and WireGridWheel's below. They
+        ' run in the order they were added.
         AddHandler grid.CellMouseDown, AddressOf QuickPick
         AddHandler grid.EditingControlShowing, AddressOf ShowSuggestions
         AddHandler grid.CellValidating, AddressOf ValidateCell
@@ -174,9 +173,7 @@ Partial Public NotInheritable Class TimesheetPage
         ' Row locks are applied again after every binding pass, including the ResetBindings calls
         ' in ResetSectionBindings.
         AddHandler grid.DataBindingComplete, Sub() ApplyRowLocks()
-        AddHandler grid.Enter, AddressOf NoteFocusedGrid
-        AddHandler grid.CellMouseDown, AddressOf NoteFocusedGridCell
-        AddHandler grid.CellDoubleClick, AddressOf BeginEntryEdit
+        WireGridWheel(grid)
         Return grid
     End Function
 

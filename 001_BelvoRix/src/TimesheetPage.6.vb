@@ -46,7 +46,7 @@ Partial Public NotInheritable Class TimesheetPage
     ''' </summary>
     Private Sub QuickPick(ByVal sender As Object, ByVal e As DataGridViewCellMouseEventArgs)
         Dim grid = TryCast(sender, DataGridView)
-        If grid Is Nothing OrElse e.Button <> Windows.Forms.MouseButtons.Right OrElse e.RowIndex < 0 OrElse e.ColumnIndex < 0 _
+        If grid Is Nothing OrElse e.Button <> System.Windows.Forms.MouseButtons.Right OrElse e.RowIndex < 0 OrElse e.ColumnIndex < 0 _
             OrElse Not grid.EndEdit() Then Return
         Dim target = grid.Rows(e.RowIndex).Cells(e.ColumnIndex)
         Dim column = grid.Columns(e.ColumnIndex).Name
@@ -56,7 +56,7 @@ Partial Public NotInheritable Class TimesheetPage
             grid.CurrentCell = target
             picks.Items.Clear()
             If Not grid.ReadOnly AndAlso Not grid.Rows(e.RowIndex).ReadOnly Then picks.Items.Add("Edit day",
-                Nothing, Sub() Cells.Edit(grid, target))
+                Nothing, Sub() EditDay(grid, EventArgs.Empty))
             picks.Items.Add("Review entries", Nothing, AddressOf ReviewEntries)
             picks.Items.Add("View schedule", Nothing, AddressOf ViewPlan)
             picks.Items.Add("Leave / pay review", Nothing, AddressOf ReviewClicked)
@@ -73,9 +73,9 @@ Partial Public NotInheritable Class TimesheetPage
             picks.Items.Add("Clear punch", Nothing, Sub() PutPick(target, ""))
             ' Builds 24 submenus, one per hour, each holding 12 five-minute values. For example,
             ' hour 9 and minute 35 give "0935".
-            For hour = 0 To 23
+            For hour As Integer = 0 To 23
                 Dim menu = New ToolStripMenuItem($"{hour:00}00 – {hour:00}55")
-                For minute = 0 To 55 Step 5
+                For minute As Integer = 0 To 55 Step 5
                     Dim value = (hour * 100 + minute).ToString("0000")
                     ' value is declared inside the loop, so each lambda captures its own copy and
                     ' every menu item writes its own time.

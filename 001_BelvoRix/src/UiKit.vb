@@ -86,7 +86,7 @@ Public NotInheritable Class UiKit
     ''' text is empty.
     ''' </summary>
     Public Shared Function Input(Optional placeholder As String = "", Optional width As Integer = 220) As TextBox
-        Dim t As New TextBox With {.Width = width, .Height = 33, .Font = F(10)}
+        Dim t As New CueTextBox With {.Width = width, .Height = 33, .Font = F(10)}
         t.BorderStyle = BorderStyle.FixedSingle
         t.BackColor = Color.White
         t.ForeColor = Ink

@@ -81,4 +81,38 @@ Friend NotInheritable Class WindowsVaultKey
         ' Emits the parsed SID's canonical string rather than the raw input.
         Return "SID=" & security.Value
     End Function
+
+    ''' <summary>
+    ''' Protects key under the rule ProtectionRule(groupSid) gives; only an account the rule admits
+    ''' can unwrap the result.
+    ''' </summary>
+    Public Shared Function Wrap(key As Byte(), groupSid As String) As Byte()
+        Dim descriptor = IntPtr.Zero, output = IntPtr.Zero, length As UInteger
+        Check(NCryptCreateProtectionDescriptor(ProtectionRule(groupSid), 0, descriptor))
+        Try
+            Check(NCryptProtectSecret(descriptor, Silent, key, CUInt(key.Length), IntPtr.Zero, IntPtr.Zero, output, length))
+            Return TakeOutput(output, length)
+        Finally
+            NCryptCloseProtectionDescriptor(descriptor)
+        End Try
+    End Function
+
+    ''' <summary>The wrapped blob names its own rule, so no descriptor is passed in.</summary>
+    Public Shared Function Unwrap(wrapped As Byte()) As Byte()
+        Dim output = IntPtr.Zero, length As UInteger
+        Check(NCryptUnprotectSecret(IntPtr.Zero, Silent, wrapped, CUInt(wrapped.Length), IntPtr.Zero, IntPtr.Zero, output, length))
+        Return TakeOutput(output, length)
+    End Function
+
+    ''' <summary>Copies the buffer Windows allocated, clears it and hands it back with LocalFree.</summary>
+    Private Shared Function TakeOutput(memory As IntPtr, length As UInteger) As Byte()
+        Try
+            Dim result(CInt(length) - 1) As Byte
+            Marshal.Copy(memory, result, 0, result.Length)
+            Marshal.Copy(New Byte(result.Length - 1) {}, 0, memory, result.Length)
+            Return result
+        Finally
+            LocalFree(memory)
+        End Try
+    End Function
 End Class

@@ -43,7 +43,7 @@ Friend NotInheritable Class WorkforceChime
                     End If
                 Next
                 ' Scaled by 2100 and clamped to the signed 16-bit range.
-                writer.Write(CShort(Math.Clamp(value * 2100, -32767, 32767)))
+                writer.Write(CShort(Math.Max(-32767, Math.Min(32767, value * 2100))))
             Next
         End Using
         ' Rewound so SoundPlayer reads from the RIFF header.

@@ -113,13 +113,8 @@ Friend NotInheritable Class WorkforceUpdates
             .RedirectStandardOutput = True,
             .RedirectStandardError = True
         }
-        ' ArgumentList quotes each entry on its own, so a launcher path that contains spaces stays
-        ' one argument.
-        start.ArgumentList.Add("-NoProfile")
-        start.ArgumentList.Add("-NonInteractive")
-        start.ArgumentList.Add("-File")
-        start.ArgumentList.Add(launcher)
-        start.ArgumentList.Add("-CheckOnly")
+        ' The launcher path is quoted, so a path that contains spaces stays one argument.
+        start.Arguments = "-NoProfile -NonInteractive -File """ & launcher & """ -CheckOnly"
         Return Await Task.Run(
             Function()
                 ' Runs on a thread-pool thread because WaitForExit blocks for up to 30 seconds.
@@ -132,10 +127,9 @@ Friend NotInheritable Class WorkforceUpdates
                     Dim errors = checker.StandardError.ReadToEndAsync()
                     If Not checker.WaitForExit(30000) Then
                         Try
-                            ' Kills the whole process tree. A failure here, such as the process
-                            ' having just exited, is ignored because the timeout message is
-                            ' returned either way.
-                            checker.Kill(True)
+                            ' A failure here, such as the process having just exited, is ignored
+                            ' because the timeout message is returned either way.
+                            checker.Kill()
                         Catch
                         End Try
                         Return "Update check timed out. The installed version is unchanged."
