@@ -180,9 +180,8 @@ Partial Public NotInheritable Class PlannerPage
       openRow.Cells(0).Value = $"◐  Open shifts ({openShifts.Rows.Count})"
       For day = 0 To days - 1
         Dim notationDate = Me.first.AddDays(day)
-        ' A notice covers a date when Day is on or before it and DayEnd is after it, so DayEnd is
-        ' exclusive. Both sides are compared as text in the DataTable filter.
-        Dim rows = notices.Select($"Day <= '{Database.Iso(notationDate)}' AND DayEnd > '{Database.Iso(notationDate)}'")
+        ' A notice belongs to its single Day, compared as text in the DataTable filter.
+        Dim rows = notices.Select($"Day = '{Database.Iso(notationDate)}'")
         For index = 0 To rows.Length - 1
           Dim row = rows(index)
           Dim cell = noticeRows(index).Cells(day + 1)
@@ -196,9 +195,9 @@ Partial Public NotInheritable Class PlannerPage
           cell.Style.SelectionForeColor = cell.Style.ForeColor
           cell.ToolTipText = CStr(cell.Value)
         Next
-        ' Open shifts use the same covering test. The cell shows the count and the summed hours of
-        ' those shifts, with each shift's label, times and status listed in the tooltip.
-        Dim openItems = openShifts.Select($"Day <= '{Database.Iso(notationDate)}' AND DayEnd > '{Database.Iso(notationDate)}'")
+        ' An open shift belongs to the date it starts on. The cell shows the count and the summed
+        ' hours of those shifts, with each shift's label, times and status listed in the tooltip.
+        Dim openItems = openShifts.Select($"StartAt >= '{Database.Iso(notationDate)}T00:00' AND StartAt < '{Database.Iso(notationDate.AddDays(1))}T00:00'")
         If openItems.Length > 0 Then
           Dim openHours = openItems.Sum(Function(r) (WorkforceStore.ParseStamp(r("EndAt")) - WorkforceStore.ParseStamp(
             r("StartAt"))).TotalHours)

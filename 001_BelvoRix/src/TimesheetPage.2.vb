@@ -10,7 +10,7 @@ Partial Public NotInheritable Class TimesheetPage
     ''' stack size, so the page scrolls instead of the grids.
     ''' </summary>
     Private Sub FitSections()
-        If fittingSections OrElse sectionScroller Is Nothing OrElse sectionStack Is Nothing _
+        If fittingSections OrElse Disposing OrElse sectionScroller Is Nothing OrElse sectionStack Is Nothing _
             OrElse firstCard Is Nothing OrElse secondCard Is Nothing Then Return
         ' A scroller narrower than 40 pixels is treated as not yet laid out, and nothing is
         ' resized.
@@ -411,10 +411,10 @@ Partial Public NotInheritable Class TimesheetPage
         End If
 
         Dim cutoff = SplitDate()
-        ' DateLabel must be in yyyy-MM-dd form. ParseExact throws a FormatException on any record
-        ' that is not.
-        topRows = New BindingList(Of TimeEntryRecord)(rowsSource.Where(Function(r) Date.ParseExact(r.DateLabel, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture) <= cutoff).ToList())
-        bottomRows = New BindingList(Of TimeEntryRecord)(rowsSource.Where(Function(r) Date.ParseExact(r.DateLabel, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture) > cutoff).ToList())
+        ' Rows split on their work date: up to the cutoff in the first section, after it in the
+        ' second.
+        topRows = New BindingList(Of TimeEntryRecord)(rowsSource.Where(Function(r) r.WorkDate.Date <= cutoff).ToList())
+        bottomRows = New BindingList(Of TimeEntryRecord)(rowsSource.Where(Function(r) r.WorkDate.Date > cutoff).ToList())
 
         topGrid.DataSource = topRows
         bottomGrid.DataSource = bottomRows
@@ -482,7 +482,7 @@ Partial Public NotInheritable Class TimesheetPage
             Dim day = d
             ' The loop date is copied into day for the lambda, and ToList evaluates the filter
             ' before d moves on.
-            Dim rows = topRows.Where(Function(r) r.DateLabel = day.ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)).ToList()
+            Dim rows = topRows.Where(Function(r) r.WorkDate.Date = day).ToList()
             ' Zero rows and duplicate rows for a date both count as one incomplete day.
             If rows.Count <> 1 OrElse Not IsDateComplete(rows(0)) Then incomplete += 1
             d = d.AddDays(1)
