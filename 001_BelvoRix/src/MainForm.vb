@@ -214,6 +214,7 @@ Public Class MainForm
             For Each other In pages.Values : other.Visible = other Is view : Next
             view.BringToFront()
             current = page
+            expandedGroup = Groups.Select(Function(g) g.Split("|"c)).Where(Function(g) g.Contains(page)).Select(Function(g) g(0)).FirstOrDefault()
             If title IsNot Nothing Then title.Text = page
             RebuildSidebar()
             WorkspaceState.RefreshPage(view)

@@ -161,7 +161,7 @@ Public NotInheritable Class UiKit
         ' This header colour takes effect because EnableHeadersVisualStyles is False above;
         ' otherwise the system theme would draw the headers.
         g.ColumnHeadersDefaultCellStyle = New DataGridViewCellStyle With {.BackColor = Forest, .ForeColor = Color.White, .Font = F(10, True), .Alignment = DataGridViewContentAlignment.MiddleLeft, .Padding = New Padding(7, 0, 0, 0)}
-        g.DefaultCellStyle = New DataGridViewCellStyle With {.BackColor = Color.White, .ForeColor = Ink, .SelectionBackColor = TableSelection, .SelectionForeColor = Dark, .Padding = New Padding(8, 5, 6, 5)}
+        g.DefaultCellStyle = New DataGridViewCellStyle With {.Font = g.Font, .BackColor = Color.White, .ForeColor = Ink, .SelectionBackColor = TableSelection, .SelectionForeColor = Dark, .Padding = New Padding(8, 5, 6, 5)}
         ' Only the back colour is set for alternating rows; every other setting falls through to
         ' DefaultCellStyle.
         g.AlternatingRowsDefaultCellStyle = New DataGridViewCellStyle With {.BackColor = TableStripe}
