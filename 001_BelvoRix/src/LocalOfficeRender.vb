@@ -41,7 +41,23 @@ Friend NotInheritable Class LocalOfficeRender
     End Function
 
     Public Shared Function IsInstalled(ext As String) As Boolean
-        Return Type.GetTypeFromProgID(OfficeProgId(ext)) IsNot Nothing
+        Return OfficeType(OfficeProgId(ext)) IsNot Nothing
+    End Function
+
+    ''' <summary>
+    ''' The registered application for a ProgId. Without COM activation (Mono), CreateObject makes
+    ''' the program's class that carries the ProgId; Nothing when there is none.
+    ''' </summary>
+    Private Shared Function OfficeType(progId As String) As Type
+        Try
+            Return Type.GetTypeFromProgID(progId)
+        Catch ex As NotImplementedException
+            Try
+                Return CreateObject(progId).GetType()
+            Catch
+                Return Nothing
+            End Try
+        End Try
     End Function
 
     ''' <summary>
@@ -80,7 +96,7 @@ Friend NotInheritable Class LocalOfficeRender
 
     Public Shared Function ToPdf(data As Byte(), ext As String) As Byte()
         CheckPackage(data)
-        Dim officeType = Type.GetTypeFromProgID(OfficeProgId(ext)) : If officeType Is Nothing Then Throw New InvalidOperationException("Install the desktop Microsoft Office application for formatted preview. Basic preview remains available.")
+        Dim officeType = LocalOfficeRender.OfficeType(OfficeProgId(ext)) : If officeType Is Nothing Then Throw New InvalidOperationException("Install the desktop Microsoft Office application for formatted preview. Basic preview remains available.")
         ' A new GUID folder per call keeps concurrent previews from sharing files.
         Dim work = Path.Combine(StorageMaintenance.OfficeRoot, Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(work)
@@ -123,7 +139,7 @@ Friend NotInheritable Class LocalOfficeRender
                     If ext = ".pptx" Then doc.Close() Else doc.Close(False)
                 Catch
                 Finally
-                    Marshal.FinalReleaseComObject(doc)
+                    If Marshal.IsComObject(doc) Then Marshal.FinalReleaseComObject(doc)
                 End Try
             End If
             If app IsNot Nothing Then
@@ -137,7 +153,7 @@ Friend NotInheritable Class LocalOfficeRender
                     app.Quit()
                 Catch
                 Finally
-                    Marshal.FinalReleaseComObject(app)
+                    If Marshal.IsComObject(app) Then Marshal.FinalReleaseComObject(app)
                 End Try
             End If
             Try
