@@ -230,16 +230,16 @@ Partial Public NotInheritable Class PlannerPage
     End Sub
 
     ''' <summary>
-    ''' The ShiftTile built here is the drag payload. A left-button press starts a Copy drag with
-    ''' it, and DoDragDrop blocks until the drop ends, so the drop target receives the tile's label,
-    ''' start text and end text.
+    ''' The ShiftTile built here, encoded as the grid's drag text, is the drag payload. A
+    ''' left-button press starts a Copy drag with it, and DoDragDrop blocks until the drop ends, so
+    ''' the drop target receives the tile's label, start text and end text.
     ''' </summary>
     Private Sub AddPalette(ByVal host As FlowLayoutPanel, ByVal label As String, ByVal a As String, ByVal b As String, ByVal background As Color)
         Dim tile As New ShiftTile() With {.Label = label, .StartText = a, .EndText = b}
         Dim tileButton As Button = UiKit.Button(label & Environment.NewLine & a & " – " & b, False, 205)
         tileButton.Height = 51 : tileButton.BackColor = background : tileButton.TextAlign = ContentAlignment.MiddleLeft : tileButton.Cursor = Cursors.Hand
         AddHandler tileButton.MouseDown, Sub(s, _args)
-                                             If _args.Button = MouseButtons.Left Then tileButton.DoDragDrop(tile, DragDropEffects.Copy)
+                                             If _args.Button = MouseButtons.Left Then tileButton.DoDragDrop(EncodeTile(tile), DragDropEffects.Copy)
                                          End Sub
         tips.SetToolTip(tileButton, "Drag onto an employee's available day")
         host.Controls.Add(tileButton)
