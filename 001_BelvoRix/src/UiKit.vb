@@ -227,8 +227,11 @@ Public NotInheritable Class UiKit
         ' weight.
         g.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
         g.AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.DisplayedCellsExceptHeaders
-        ' Header height is recomputed because header text was set to wrap at the start.
+        ' Header height is recomputed because header text was set to wrap at the start. Mono
+        ' measures it a line short and then draws no caption, so a line of the header font is
+        ' the least it keeps.
         g.AutoResizeColumnHeadersHeight()
+        g.ColumnHeadersHeight = Math.Max(g.ColumnHeadersHeight, g.ColumnHeadersDefaultCellStyle.Font.Height * 2)
     End Sub
 
     ''' <summary>
