@@ -55,7 +55,7 @@ Friend NotInheritable Class PersonnelRecordForm
         Controls.Add(tabs) : Controls.Add(top)
         AddHandler Shown, Sub() Guard(AddressOf OpenRecord)
         AddHandler tabs.SelectedIndexChanged, Sub()
-                                                  If tabs.SelectedTab IsNot Nothing AndAlso tabs.SelectedTab.Text = "History" Then Guard(Sub() history.DataSource = PersonnelFiles.History(session, emp))
+                                                  If tabs.SelectedTab IsNot Nothing AndAlso tabs.SelectedTab.Text = "History" Then Guard(Sub() UiKit.ConfigureAutoTable(history, PersonnelFiles.History(session, emp)))
                                               End Sub
     End Sub
 
@@ -219,7 +219,7 @@ Friend NotInheritable Class PersonnelRecordForm
     End Sub
 
     Private Sub LoadDocuments()
-        documents.DataSource = If(unlocked, PersonnelFiles.List(session, emp), Nothing)
+        UiKit.ConfigureAutoTable(documents, If(unlocked, PersonnelFiles.List(session, emp), Nothing))
         For Each hidden In {"Id", "Access"}
             If documents.Columns.Contains(hidden) Then documents.Columns(hidden).Visible = False
         Next
