@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>The program's own code running through the stand-ins for the Windows hosts.</summary>
 Public Class StandInTests
     <Fact>
@@ -32,40 +30,25 @@ Public Class StandInTests
 
     <Fact>
     Public Sub SharedRecordsPublishEachChangeAndHoldThePersonnelVault()
-        Dim work = TempFolder()
-        IO.Directory.CreateDirectory(IO.Path.Combine(work, NetworkSync.ShareFolder))
-        Dim previous = Environment.CurrentDirectory
-        Environment.CurrentDirectory = work
-        Environment.SetEnvironmentVariable("XDG_DATA_HOME", TempFolder())
-        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", TempFolder())
         Try
-            Using watch As New DialogWatch With {.Answer = DialogResult.Yes}
-                NetworkSync.Configure()
-            End Using
+            Dim admin = TestDatabase.SharedRecordsAdministrator()
             Assert.True(NetworkSync.Enabled)
-            Database.Initialize()
-            StoreAuth.CreateInitialAdmin("admin", "Ada Admin", TestDatabase.Password)
-            Dim admin = StoreAuth.Login("admin", TestDatabase.Password)
             Dim emp = TestDatabase.AddEmployee(admin, "301", "Blake", "Rivera")
-            Using copy As New Microsoft.Data.Sqlite.SqliteConnection("Data Source=" & NetworkSync.SharedFile & ";Mode=ReadOnly;Pooling=False")
+            Using copy As New Microsoft.Data.Sqlite.SqliteConnection("Data Source=" & IO.Path.GetFullPath(NetworkSync.SharedFile) & ";Mode=ReadOnly;Pooling=False")
                 copy.Open()
                 Assert.Equal(1L, Database.Scalar(copy, "SELECT COUNT(*) FROM Employees WHERE DSN='301'"))
             End Using
             Assert.True(PersonnelFiles.TryAutomaticVault(admin), PersonnelFiles.ProtectionStatus())
-            Dim source = IO.Path.Combine(work, "contract.txt")
+            Dim source = IO.Path.Combine(TestDatabase.NewFolder(), "contract.txt")
             IO.File.WriteAllText(source, "Signed employment contract")
             PersonnelFiles.Upload(admin, emp, source, "Employment")
             Dim listed = PersonnelFiles.List(admin, emp).Rows(0)
             Assert.Equal("contract.txt", listed("Document"))
             Assert.Equal(IO.File.ReadAllBytes(source), PersonnelFiles.OpenDocument(admin, emp, CStr(listed("Id"))))
-            Dim stored = IO.Directory.GetFiles(IO.Path.Combine(work, NetworkSync.ShareFolder, "Personnel Vault"), "*.talreno-document").Single()
+            Dim stored = IO.Directory.GetFiles(IO.Path.Combine(NetworkSync.ShareFolder, "Personnel Vault"), "*.talreno-document").Single()
             Assert.DoesNotContain("Signed", IO.File.ReadAllText(stored))
         Finally
-            PersonnelFiles.LockVault()
-            NetworkSync.Cleanup()
-            ' Back to standalone records for the tests that follow.
-            GetType(NetworkSync).GetField("localPath", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, "")
-            Environment.CurrentDirectory = previous
+            TestDatabase.LeaveSharedRecords()
         End Try
     End Sub
 
@@ -73,7 +56,7 @@ Public Class StandInTests
     Public Sub TestMailReachesTheLocalRelay()
         Dim admin = TestDatabase.Administrator()
         Dim port = 20000 + New Random().Next(20000)
-        Dim folder = TempFolder()
+        Dim folder = TestDatabase.NewFolder()
         Dim arguments = String.Format("""{0}"" {1} ""{2}""", RepositoryFile("stubs/smtp/start.sh"), port, folder)
         Dim start = System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo("bash", arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         Dim server = CInt(start.StandardOutput.ReadToEnd().Trim())
@@ -88,12 +71,6 @@ Public Class StandInTests
             System.Diagnostics.Process.GetProcessById(server).Kill()
         End Try
     End Sub
-
-    Private Shared Function TempFolder() As String
-        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "belvorix-tests", Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(folder)
-        Return folder
-    End Function
 
     ''' <summary>A file of the repository, found upward from the test folder.</summary>
     Private Shared Function RepositoryFile(relative As String) As String

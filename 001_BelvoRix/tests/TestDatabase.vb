@@ -6,9 +6,7 @@ Friend Module TestDatabase
     Friend Const Password As String = "CorrectHorse12!"
 
     Friend Sub Fresh()
-        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "belvorix-tests", Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(folder)
-        Environment.SetEnvironmentVariable("XDG_DATA_HOME", folder)
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", NewFolder())
         Database.Initialize()
     End Sub
 
@@ -31,5 +29,38 @@ Friend Module TestDatabase
         StoreAuth.AddAccount(admin, username, "Temporary1234!", role, employeeId)
         StoreAuth.ChangePassword(StoreAuth.Login(username, "Temporary1234!"), Password)
         Return StoreAuth.Login(username, Password)
+    End Function
+
+    ''' <summary>
+    ''' Starts shared records on a folder that stands in for P:\Timesheet Records (answering the
+    ''' start prompt Yes) and signs in the first administrator; LeaveSharedRecords undoes it.
+    ''' </summary>
+    Friend Function SharedRecordsAdministrator() As UserSession
+        Dim work = NewFolder()
+        IO.Directory.CreateDirectory(IO.Path.Combine(work, NetworkSync.ShareFolder))
+        Environment.CurrentDirectory = work
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", NewFolder())
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", NewFolder())
+        Using watch As New DialogWatch With {.Answer = DialogResult.Yes}
+            NetworkSync.Configure()
+        End Using
+        Database.Initialize()
+        StoreAuth.CreateInitialAdmin("admin", "Ada Admin", Password)
+        Return StoreAuth.Login("admin", Password)
+    End Function
+
+    Friend Sub LeaveSharedRecords()
+        PersonnelFiles.LockVault()
+        NetworkSync.Cleanup()
+        Dim field = Function(name As String) GetType(NetworkSync).GetField(name, Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic)
+        field("localPath").SetValue(Nothing, "")
+        IO.File.Delete(CStr(field("marker").GetValue(Nothing)))
+        Environment.CurrentDirectory = AppContext.BaseDirectory
+    End Sub
+
+    Friend Function NewFolder() As String
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "belvorix-tests", Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(folder)
+        Return folder
     End Function
 End Module
