@@ -28,7 +28,8 @@ Public NotInheritable Class ExcelIO
             ws.Range("A1:S1").Style.Font.Bold = True
             ws.Range("A1:S1").Style.Font.FontSize = 16
             ws.Row(1).Height = 39
-            ws.Cell(2, 1).Value = "Employee: " & CStr(sheetInfo("FullName")) & "  |  DSN: " & CStr(sheetInfo("DSN"))
+            ' The import matches the employee by the name in C2.
+            ws.Cell(2, 1).Value = "Employee:" : ws.Cell(2, 3).Value = CStr(sheetInfo("FullName")) : ws.Cell(2, 5).Value = "DSN: " & CStr(sheetInfo("DSN"))
             ws.Cell(3, 1).Value = "Title: " & CStr(sheetInfo("PositionTitle")) & "  |  Division: " & CStr(sheetInfo("Division"))
             ws.Cell(4, 1).Value = "Period: " & CStr(sheetInfo("StartDate")) & " to " & CStr(sheetInfo("EndDate")) & "  |  Status: " & SectionApproval.DisplayStatus(sheetInfo)
             ' A single period shows one scheduled figure; any other period shows both the first
@@ -55,7 +56,7 @@ Public NotInheritable Class ExcelIO
                 ws.Cell(h, 6).Value = CDbl(r.WorkPlusLeave)
                 ws.Cell(h, 7).Value = CDbl(r.Vacation) : ws.Cell(h, 8).Value = CDbl(r.Holiday) : ws.Cell(h, 9).Value = CDbl(r.Sick)
                 ws.Cell(h, 10).Value = CDbl(r.Personal) : ws.Cell(h, 11).Value = CDbl(r.Corps) : ws.Cell(h, 12).Value = r.Reason
-                ws.Cell(h, 13).Value = CDbl(r.Bereavement) : ws.Cell(h, 14).Value = CDbl(r.OtherHours) : ws.Cell(h, 15).Value = If(r.OTLogged, "YES", "")
+                ws.Cell(h, 13).Value = CDbl(r.Bereavement) : ws.Cell(h, 14).Value = CDbl(r.OtherHours) : ws.Cell(h, 15).Value = If(r.OTLogged, "OT", "")
                 ' The manual and source totals are written only when they have a value, so the
                 ' cell stays empty rather than showing zero.
                 If r.ManualTotal.HasValue Then ws.Cell(h, 16).Value = CDbl(r.ManualTotal.Value)

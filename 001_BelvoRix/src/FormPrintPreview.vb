@@ -196,7 +196,7 @@ Friend NotInheritable Class FormPrintPreview
                                                              ' field.
                                                              If formStages IsNot Nothing AndAlso fld.Id.StartsWith("__TALRENO_SIGN_", StringComparison.Ordinal) Then
                                                                  Dim m As SignatureStore.Mark = Nothing
-                                                                 If sigMarks IsNot Nothing AndAlso sigMarks.TryGetValue(fld.Id.Substring(12), m) Then
+                                                                 If sigMarks IsNot Nothing AndAlso sigMarks.TryGetValue(fld.Id.Substring("__TALRENO_SIGN_".Length), m) Then
                                                                      ' The bottom 13 units of the value box are kept free
                                                                      ' for the signer line drawn under the signature.
                                                                      SignatureStore.Draw(g, m, New RectangleF(valueBox.X, valueBox.Y, valueBox.Width, Math.Max(1, valueBox.Height - 13)))

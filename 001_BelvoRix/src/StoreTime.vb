@@ -78,8 +78,8 @@ Public NotInheritable Class StoreTime
     End Function
 
     ''' <summary>
-    ''' Every read extends the generated horizon first. Calling this can therefore insert periods,
-    ''' write log rows and show a conflict message box. Newest periods come first.
+    ''' Every read extends the generated horizon first (BiweeklyPeriods.EnsureHorizon), so calling
+    ''' this can insert periods. Newest periods come first.
     ''' </summary>
     Public Shared Function PayPeriods(Optional through As Date? = Nothing) As DataTable
         Using sc = Database.OpenScope()
@@ -144,7 +144,7 @@ Public NotInheritable Class StoreTime
             Database.Execute(c, "BEGIN IMMEDIATE")
             Try
                 ' An exact date match is not an error. It only records a ConfirmPeriod audit,
-                ' which lets RepairPeriodConflict accept this row as a replacement.
+                ' which marks the row as HR / admin entered.
                 Dim existing = Database.Table(c, "SELECT Id FROM PayPeriods WHERE StartDate=@start AND EndDate=@end",
                                               "@start", Database.Iso(start), "@end", Database.Iso(finish))
                 If existing.Rows.Count = 1 Then

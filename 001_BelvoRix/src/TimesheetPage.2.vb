@@ -279,6 +279,34 @@ Partial Public NotInheritable Class TimesheetPage
         End If
     End Sub
 
+    Private arranging As Boolean
+
+    ''' <summary>
+    ''' Places the header card's rows one below the other, each as tall as its wrapped content,
+    ''' with the metadata line under them; then the summary strip under the header, and the section
+    ''' scroller in the rest of the page.
+    ''' </summary>
+    Private Sub ArrangePage(root As Control, headerCard As Panel, rows As FlowLayoutPanel(), summaryHost As Panel)
+        If arranging OrElse root.ClientSize.Width < 40 Then Return
+        arranging = True
+        Try
+            Dim width = root.ClientSize.Width, inner = Math.Max(1, width - headerCard.Padding.Horizontal)
+            Dim y = headerCard.Padding.Top
+            For Each row In rows
+                Dim rowHeight = WrappedToolbarHeight(row, inner)
+                row.SetBounds(headerCard.Padding.Left, y, inner, rowHeight)
+                y += rowHeight
+            Next
+            Dim textHeight = HeaderTextHeight(metadata, inner)
+            metadata.SetBounds(headerCard.Padding.Left, y, inner, textHeight)
+            headerCard.SetBounds(0, 0, width, y + textHeight + headerCard.Padding.Bottom)
+            summaryHost.SetBounds(0, headerCard.Bottom + 8, width, SummaryHeight(width - summaryHost.Padding.Horizontal, summaryHost.Padding.Vertical))
+            sectionScroller.SetBounds(0, summaryHost.Bottom + 8, width, Math.Max(0, root.ClientSize.Height - summaryHost.Bottom - 8))
+        Finally
+            arranging = False
+        End Try
+    End Sub
+
     ''' <summary>
     ''' This simulates flow-layout wrapping to find the toolbar height. For example, with 300 pixels
     ''' available and three 120-wide, 30-high items, the third item wraps, which gives 30 + 30 plus

@@ -186,6 +186,7 @@ Partial Public NotInheritable Class TimesheetPage
         actionRow.Controls.Add(printButton)
         Dim filloutButton As Button = UiKit.Button("Employee Fillout", True, 164)
         actionRow.Controls.Add(filloutButton)
+        actionRow.Controls.AddRange(New Control() {exportButton, importButton})
         AddHandler filloutButton.Click,
             Sub(sender, args)
                 Try
@@ -335,6 +336,12 @@ Partial Public NotInheritable Class TimesheetPage
 
         root.Controls.AddRange(New Control() {headerCard, summaryHost, sectionScroller})
         Controls.Add(root)
+        ' The header rows wrap with the page width, so every layout pass of the page or of a row
+        ' places the header, summary and sections again.
+        Dim headerRows As FlowLayoutPanel() = {filterRow, actionRow, statusRow}
+        For Each laidOut As Control In New Control() {root, filterRow, actionRow, statusRow}
+            AddHandler laidOut.Layout, Sub(sender, args) ArrangePage(root, headerCard, headerRows, summaryHost)
+        Next
 
         AddHandler employee.SelectedIndexChanged,
             Sub(sender, args)
