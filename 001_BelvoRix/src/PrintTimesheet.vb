@@ -264,6 +264,9 @@ Public NotInheritable Class PrintTimesheet
                                                Dim g = e.Graphics
                                                page += 1
                                                Dim margin = e.MarginBounds, printable = e.PageSettings.PrintableArea
+                                               ' Mono reports no printable area; the whole page
+                                               ' then counts as printable.
+                                               If printable.IsEmpty Then printable = e.PageBounds
                                                ' Intersects the margin bounds with the printable
                                                ' area, both in hundredths of an inch, so that
                                                ' nothing falls in the printer's hard margins.

@@ -108,6 +108,9 @@ Friend NotInheritable Class TimesheetPrintViewer
                 ' sent.
                 UpdatePreview()
                 If sendToPrinter Then
+                    ' The preview leaves its own controller on the document under Mono, which would
+                    ' print to the preview again.
+                    doc.PrintController = New StandardPrintController()
                     doc.Print()
                 End If
             End Using
