@@ -59,9 +59,9 @@ Partial Public NotInheritable Class PlannerPage
     ''' </summary>
     Private ReadOnly canEdit As Boolean
 
-    ''' <summary>Shows or hides the assistant column beside the grid.</summary>
+    ''' <summary>Shows or hides the assistant column beside the grid, at the panel's 270 pixels.</summary>
     Private Sub ShowAssistant(sender As Object, e As EventArgs)
         assist.Visible = Not assist.Visible
-        layout.ColumnStyles(1).Width = If(assist.Visible, assist.Width + assist.Margin.Horizontal, 0)
+        layout.ColumnStyles(1).Width = If(assist.Visible, 270 + assist.Margin.Horizontal, 0)
     End Sub
 End Class
