@@ -77,7 +77,7 @@ Public Class MainForm
 
     Private Sub BuildHeader()
         Dim header As New Panel With {.Dock = DockStyle.Top, .Height = 58, .BackColor = Color.White, .Padding = New Padding(12, 8, 12, 8)}
-        title = UiKit.Label("", 15, True, UiKit.Forest) : title.Dock = DockStyle.Left : title.AutoSize = False : title.Width = 420 : title.TextAlign = ContentAlignment.MiddleLeft
+        title = UiKit.Label("", 15, True, UiKit.Forest) : title.Dock = DockStyle.Left : title.AutoSize = False : title.Width = 420 : title.UseMnemonic = False : title.TextAlign = ContentAlignment.MiddleLeft
         Dim tools As New FlowLayoutPanel With {.Dock = DockStyle.Right, .AutoSize = True, .WrapContents = False, .BackColor = Color.White}
         mailButton = CType(UiKit.Button("   TALRENO Mail", False, 150), WorkforceButton)
         noticeButton = CType(UiKit.Button("   Notifications", False, 150), WorkforceButton)

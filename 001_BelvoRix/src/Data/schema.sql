@@ -704,6 +704,26 @@ CREATE TABLE IF NOT EXISTS OnboardingTemplate(
     Archived INTEGER NOT NULL DEFAULT 0,
     Revision INTEGER NOT NULL DEFAULT 0);
 
+-- The checklist rows the program names by Id; further rows are added in the template editor.
+INSERT OR IGNORE INTO OnboardingTemplate(Id,Section,SortOrder,Label,Responsible,FieldKind) VALUES
+    ('seed-007','Front Office',10,'Hourly pay rate','Payroll','Checklist'),
+    ('seed-025','Front Office',20,'DSN assigned','Front Office','Checklist'),
+    ('v71-startdate','Front Office',30,'Employment start date','Front Office','Date'),
+    ('v71-drugsite','Front Office',40,'Drug screen site','Front Office','Text'),
+    ('seed-005','Accounts',10,'Work email account','IT','Checklist'),
+    ('seed-021','Accounts',20,'MSA account','IT','Checklist'),
+    ('seed-026','Accounts',30,'Evidence system account','IT','Checklist'),
+    ('v71-pcuser','Accounts',40,'PC username','IT','Text'),
+    ('v71-laptopuser','Accounts',50,'Laptop username','IT','Text'),
+    ('v71-csuser','Accounts',60,'CentralSquare username','IT','Text'),
+    ('v71-poststatus','Training',10,'POST license status','Training','Checklist'),
+    ('v71-postnum','Training',20,'POST number','Training','Checklist'),
+    ('v71-startshift','Training',30,'Starting shift','Supervisor','Text'),
+    ('v71-ftoshift','Training',40,'FTO shift','Supervisor','Text'),
+    ('v71-ftoname','Training',50,'Field training officer','Supervisor','Text'),
+    ('v71-mileage','Equipment',10,'Assigned vehicle starting mileage','Fleet','Number'),
+    ('review','Final review',1000,'Onboarding reviewed and complete','Administrator or Command','Checklist');
+
 CREATE TABLE IF NOT EXISTS OnboardingScope(
     TemplateId TEXT NOT NULL REFERENCES OnboardingTemplate(Id),
     EmployeeId INTEGER NOT NULL REFERENCES Employees(Id),
