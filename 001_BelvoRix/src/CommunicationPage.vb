@@ -72,7 +72,7 @@ Public NotInheritable Class CommunicationPage
         End If
         If Not mailMode Then
             Dim noticeActions = UiKit.Toolbar(DockStyle.Top, Nothing) : Dim open = UiKit.Button("Open / mark read", True, 150) : Dim readAllButton = UiKit.Button("Mark all read", False, 130)
-            filter.Items.AddRange({"All", "Schedule", "Timesheet", "Leave", "Support", "Message", "Operations"}) : filter.SelectedIndex = 0
+            filter.Items.AddRange({"All", "Schedule", "Timesheet", "Leave", "Support", "Message", "Operations", "Assets"}) : filter.SelectedIndex = 0
             noticeActions.Controls.AddRange({filter, unreadOnly, open, readAllButton})
             AddHandler filter.SelectedIndexChanged, Sub() ResumeWorkspace()
             AddHandler unreadOnly.CheckedChanged, Sub() ResumeWorkspace()

@@ -53,7 +53,7 @@ Public Class StandInTests
     End Sub
 
     <Fact>
-    Public Sub TestMailReachesTheLocalRelay()
+    Public Sub TestScheduleAndWelcomeMailReachTheLocalRelay()
         Dim admin = TestDatabase.Administrator()
         Dim port = 20000 + New Random().Next(20000)
         Dim folder = TestDatabase.NewFolder()
@@ -67,6 +67,23 @@ Public Class StandInTests
             Dim received = IO.File.ReadAllText(IO.Directory.GetFiles(IO.Path.Combine(folder, "mail", "new")).Single())
             Assert.Contains("Subject: Relay check", received)
             Assert.Contains("blake.rivera@agency.example", received)
+            ' A published schedule leaves the outbox as the shell drains it, with the roster PDF.
+            Dim emp = TestDatabase.AddEmployee(admin, "402", "Blake", "Rivera", email:="blake.rivera@agency.example")
+            Dim period = StoreTime.PeriodForDate(Date.Today)
+            Dim first = Date.ParseExact(CStr(period("StartDate")), "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)
+            WorkforceStore.SaveShiftBatch(admin, 0, emp, {first}, "0600", "1800", "Patrol Day", "", "Auto")
+            WorkforceStore.Publish(admin, first, Date.ParseExact(CStr(period("EndDate")), "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture))
+            ' Mail waits 20 minutes after publishing; the entry is made older instead of waiting.
+            Using scope = Database.OpenScope()
+                Database.Execute(scope.Connection, "UPDATE ScheduleMailOutbox SET CreatedUtc=@t", "@t", Date.UtcNow.AddHours(-1).ToString("o"))
+            End Using
+            Assert.Equal("Workforce email accepted by relay.", ScheduleMail.DeliverOne(admin))
+            Assert.Contains(IO.Directory.GetFiles(IO.Path.Combine(folder, "mail", "new")).Select(AddressOf IO.File.ReadAllText), Function(m) m.Contains("application/pdf"))
+            Assert.Contains(ScheduleMail.StatusRows(admin).AsEnumerable(), Function(r) CStr(r("Status")) = "Sent")
+            ' A provisioned login is switched on once its welcome mail is accepted.
+            AccountProvisioning.Provision(admin, emp)
+            Assert.Equal("Welcome email accepted for blake.rivera.", AccountProvisioning.DeliverNext(admin))
+            Assert.Contains(IO.Directory.GetFiles(IO.Path.Combine(folder, "mail", "new")).Select(AddressOf IO.File.ReadAllText), Function(m) m.Contains("Subject: Welcome to TALRENO Workforce"))
         Finally
             System.Diagnostics.Process.GetProcessById(server).Kill()
         End Try
