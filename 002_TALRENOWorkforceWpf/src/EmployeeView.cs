@@ -192,7 +192,7 @@ public partial class EmployeeView : UserControl
         // Each shift is clipped to the half-open range from first to finish before its hours are
         // summed, and negative results count as zero. A shift from 22:00 the day before first to
         // 06:00 on first contributes 6 h.
-        HoursMetric.Text = shifts.Sum(r => Math.Max(0, (WorkforceStore.ParseStamp(r["EndAt"]) < finish ? WorkforceStore.ParseStamp(r["EndAt"]) : finish) - (WorkforceStore.ParseStamp(r["StartAt"]) > first ? WorkforceStore.ParseStamp(r["StartAt"]) : first)).TotalHours).ToString("0.##") + " h";
+        HoursMetric.Text = shifts.Sum(r => Math.Max(0, ((WorkforceStore.ParseStamp(r["EndAt"]) < finish ? WorkforceStore.ParseStamp(r["EndAt"]) : finish) - (WorkforceStore.ParseStamp(r["StartAt"]) > first ? WorkforceStore.ParseStamp(r["StartAt"]) : first)).TotalHours)).ToString("0.##") + " h";
         PendingMetric.Text = requests.Count(r => S(r, "Status") == "Pending").ToString();
         // Counts approved requests whose end date is today or later.
         ApprovedMetric.Text = requests.Count(r => S(r, "Status") == "Approved" && Day(r, "EndDate") >= DateTime.Today).ToString();
@@ -331,7 +331,7 @@ public partial class EmployeeView : UserControl
             await Task.Run(() => { if (!NavigationPolicies.Allowed(u, workspace)) throw new UnauthorizedAccessException(); WorkforceStore.Request(u, employee, category, start, end, hours, note, pay, reason, direct, impactKey); });
             ModernPrompt.Show(Window.GetWindow(this), direct ? "Leave approved. If affected scheduled shifts were removed, review the schedule for coverage." : "Request submitted to an authorized reviewer. Scheduled shifts remain unchanged until approved.", "Time off");
         }
-        catch (Exception ex) { ModernPrompt.Show(Window.GetWindow(this), ex.Message, "Time off", icon: MessageBoxImage.Warning); }
+        catch (Exception ex) { ModernPrompt.Show(Window.GetWindow(this), ex.Message, "Time off", image: MessageBoxImage.Warning); }
         finally { Busy(false); if (active) await Reload(); }
     }
 
@@ -377,7 +377,7 @@ public partial class EmployeeView : UserControl
                 : action == "Rejected" ? "Request denied. The employee's schedule has not changed." : "Request cancelled. Any previously removed shifts must be restored manually if needed.";
             ModernPrompt.Show(Window.GetWindow(this), result, "Time off • " + action);
         }
-        catch (Exception ex) { ModernPrompt.Show(Window.GetWindow(this), ex.Message, "Request action", icon: MessageBoxImage.Warning); }
+        catch (Exception ex) { ModernPrompt.Show(Window.GetWindow(this), ex.Message, "Request action", image: MessageBoxImage.Warning); }
         finally { Busy(false); if (active) await Reload(); }
     }
 }

@@ -312,7 +312,7 @@ public partial class InventoryView : UserControl
         string queue = QueueBox.SelectedItem as string ?? "All records";
         // Search text is split on spaces; every term must match somewhere, so "radio 12" keeps a
         // row whose ItemName contains "radio" and whose AssetTag contains "12".
-        string[] terms = SearchBox.Text.Split(' ', StringSplitOptions.RemoveEmptyEntries | StringSplitOptions.TrimEntries);
+        string[] terms = SearchBox.Text.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
         // Clone copies only the schema; ImportRow then copies each matching row, so the cached
         // items table is never changed.
         var result = items.Clone();

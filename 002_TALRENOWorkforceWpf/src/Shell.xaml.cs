@@ -3,8 +3,6 @@
  * pin checkboxes. Reset changes only the controls. Save builds a new preferences object from them
  * and closes the dialog with a true result.
  */
-using TALRENO.Workforce.Legacy;
-using TALRENO.Workforce.Wpf.Pages;
 using Microsoft.Web.WebView2.Core;
 using System.IO.Compression;
 using System.Linq;

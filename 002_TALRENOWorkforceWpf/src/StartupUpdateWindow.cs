@@ -31,7 +31,7 @@ public partial class StartupUpdateWindow : Window
         // A null Percent makes the bar indeterminate and blanks the text. Otherwise the bar value
         // is clamped to 0–100, so 42.6 fills the bar to 42.6 and reads "43%".
         Progress.IsIndeterminate = value.Percent == null;
-        if (value.Percent != null) Progress.Value = Math.Clamp(value.Percent.Value, 0, 100);
+        if (value.Percent != null) Progress.Value = Math.Min(Math.Max(value.Percent.Value, 0), 100);
         PercentText.Text = value.Percent == null ? "" : $"{value.Percent.Value:0}%";
     }
 

@@ -66,8 +66,8 @@ internal static class StartupUpdater
         {
             UpdateServiceException s => $"{s.Message} [{s.Code}]",
             OperationCanceledException => "The update request timed out. Check the network and retry. [TIMEOUT]",
-            HttpRequestException n when n.HttpRequestError == HttpRequestError.NameResolutionError => "The update service hostname could not be resolved. Check DNS and network access. [DNS]",
-            HttpRequestException n when n.HttpRequestError == HttpRequestError.SecureConnectionError => "The HTTPS connection could not be verified. Check the workstation clock and server certificate. [TLS]",
+            HttpRequestException n when n.InnerException is System.Net.WebException { Status: System.Net.WebExceptionStatus.NameResolutionFailure } => "The update service hostname could not be resolved. Check DNS and network access. [DNS]",
+            HttpRequestException n when n.InnerException is System.Net.WebException { Status: System.Net.WebExceptionStatus.SecureChannelFailure or System.Net.WebExceptionStatus.TrustFailure } => "The HTTPS connection could not be verified. Check the workstation clock and server certificate. [TLS]",
             HttpRequestException => "The update service could not be reached. Check the network and retry. [NETWORK]",
             JsonException or FormatException or KeyNotFoundException => "The signed update information is malformed. Ask IT to republish it. [MANIFEST_FORMAT]",
             CryptographicException => "The release verification key or signature could not be read. Contact IT. [CRYPTO]",
@@ -156,11 +156,11 @@ internal static class StartupUpdater
         // Only headers are awaited so that the body can be streamed and capped below.
         using var response = await client.GetAsync(RootUrl + "latest.signed.json", HttpCompletionOption.ResponseHeadersRead, timeout.Token).ConfigureAwait(false);
         CheckResponse(response, manifest: true);
-        using var input = await response.Content.ReadAsStreamAsync(timeout.Token).ConfigureAwait(false);
+        using var input = await response.Content.ReadAsStreamAsync().ConfigureAwait(false);
         using var output = new MemoryStream();
         var buffer = new byte[8192];
         int count;
-        while ((count = await input.ReadAsync(buffer, timeout.Token).ConfigureAwait(false)) != 0)
+        while ((count = await input.ReadAsync(buffer, 0, buffer.Length, timeout.Token).ConfigureAwait(false)) != 0)
         {
             // The size is checked before writing, so the held metadata never exceeds 128 KiB, the
             // same limit applied to stored envelopes on disk.
@@ -263,29 +263,29 @@ internal static class StartupUpdater
         // A Content-Length header, when sent, must equal the signed size; without one, the size is
         // enforced while reading.
         if (response.Content.Headers.ContentLength is { } length && length != release.Bytes) throw new InvalidDataException("Unexpected download size.");
-        using var input = await response.Content.ReadAsStreamAsync(timeout.Token).ConfigureAwait(false);
+        using var input = await response.Content.ReadAsStreamAsync().ConfigureAwait(false);
         // CreateNew makes the write fail rather than reuse an existing file; the per-run id in the
         // path keeps it new.
-        await using var output = new FileStream(zip, FileMode.CreateNew, FileAccess.Write, FileShare.None, 128 * 1024, true);
+        using var output = new FileStream(zip, FileMode.CreateNew, FileAccess.Write, FileShare.None, 128 * 1024, true);
         using var sha = IncrementalHash.CreateHash(HashAlgorithmName.SHA256);
         var buffer = new byte[128 * 1024];
         long total = 0;
         int last = -1;
         int read;
-        while ((read = await input.ReadAsync(buffer, timeout.Token).ConfigureAwait(false)) != 0)
+        while ((read = await input.ReadAsync(buffer, 0, buffer.Length, timeout.Token).ConfigureAwait(false)) != 0)
         {
             total += read;
             // Reading stops as soon as more bytes arrive than the signed size.
             if (total > release.Bytes) throw new InvalidDataException("Download exceeded signed size.");
             sha.AppendData(buffer, 0, read);
-            await output.WriteAsync(buffer.AsMemory(0, read), timeout.Token).ConfigureAwait(false);
+            await output.WriteAsync(buffer, 0, read, timeout.Token).ConfigureAwait(false);
             // Progress is reported only when the whole percent changes; for example, 50 MB of 200
             // MB gives 25.
             var percent = (int)(total * 100 / release.Bytes);
             if (percent != last) { last = percent; progress.Report(new UpdateProgress("Downloading update", $"Version {release.Version} • {total / 1048576.0:0.0} of {release.Bytes / 1048576.0:0.0} MB", percent)); }
         }
         // A short download and a wrong hash are both caught here, once the stream has ended.
-        if (total != release.Bytes || Convert.ToHexString(sha.GetHashAndReset()) != release.Hash) throw new InvalidDataException("Downloaded update failed integrity verification.");
+        if (total != release.Bytes || BitConverter.ToString(sha.GetHashAndReset()).Replace("-", "") != release.Hash) throw new InvalidDataException("Downloaded update failed integrity verification.");
     }
 
     static void Extract(string zip, string stage, IProgress<UpdateProgress> progress)
@@ -305,7 +305,7 @@ internal static class StartupUpdater
             // Rejects empty segments (a leading or doubled slash), dot segments, a trailing dot or
             // space, invalid characters, and device names before the first dot, such as nul.txt or
             // COM1.dll.
-            if (parts.Any(p => p.Length == 0 || p == "." || p == ".." || p.EndsWith('.') || p.EndsWith(' ') || p.IndexOfAny(System.IO.Path.GetInvalidFileNameChars()) >= 0 || Regex.IsMatch(p.Split('.')[0], @"^(CON|PRN|AUX|NUL|COM[1-9]|LPT[1-9])$", RegexOptions.IgnoreCase))) throw new InvalidDataException("Unsafe package path.");
+            if (parts.Any(p => p.Length == 0 || p == "." || p == ".." || p.EndsWith(".", StringComparison.Ordinal) || p.EndsWith(" ", StringComparison.Ordinal) || p.IndexOfAny(System.IO.Path.GetInvalidFileNameChars()) >= 0 || Regex.IsMatch(p.Split('.')[0], @"^(CON|PRN|AUX|NUL|COM[1-9]|LPT[1-9])$", RegexOptions.IgnoreCase))) throw new InvalidDataException("Unsafe package path.");
             var target = System.IO.Path.GetFullPath(System.IO.Path.Combine(stage, name));
             // The separator appended to full stops a sibling like stage-x from passing the prefix
             // test, and the case-insensitive set rejects names that differ only by case or a
@@ -321,7 +321,7 @@ internal static class StartupUpdater
             // Explain reports as UNEXPECTED.
             total = checked(total + entry.Length);
             if (total > MaxExpanded) throw new InvalidDataException("Expanded package too large.");
-            if (name.EndsWith('/')) Directory.CreateDirectory(target);
+            if (name.EndsWith("/", StringComparison.Ordinal)) Directory.CreateDirectory(target);
             else { Directory.CreateDirectory(System.IO.Path.GetDirectoryName(target)!); entry.ExtractToFile(target); }
             // Progress is reported every 20 entries, as a share of the entry count.
             if (++count % 20 == 0) progress.Report(new UpdateProgress("Installing update", "Preparing a separate application folder…", count * 100.0 / archive.Entries.Count));

@@ -52,7 +52,7 @@ public sealed class WorkspacePreferences
         var path = PathFor(id, training); Directory.CreateDirectory(Path.GetDirectoryName(path)!);
         // The content is written to a .tmp file first and then moved over the target, so the old
         // file is replaced only once the new text is fully written.
-        var tmp = path + ".tmp"; File.WriteAllText(tmp, System.Text.Json.JsonSerializer.Serialize(this)); File.Move(tmp, path, true);
+        var tmp = path + ".tmp"; File.WriteAllText(tmp, System.Text.Json.JsonSerializer.Serialize(this)); if (File.Exists(path)) File.Replace(tmp, path, null); else File.Move(tmp, path);
     }
     static Color ColorOf(string hex) => (Color)ColorConverter.ConvertFromString(hex);
     public void ApplyTheme()

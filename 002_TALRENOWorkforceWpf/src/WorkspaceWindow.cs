@@ -351,7 +351,7 @@ public partial class WorkspaceWindow : Window
     private void Highlight()
     {
         HeaderTitle.Text = _active;
-        foreach (var (name, button) in _navButtons)
+        foreach (var (name, button) in _navButtons.Select(pair => (pair.Key, pair.Value)))
         {
             button.Background = name == _active ? BrushOf("Purple") : Brushes.Transparent;
             button.BorderBrush = name == _active ? BrushOf("Gold") : Brushes.Transparent;
@@ -604,6 +604,13 @@ public partial class WorkspaceWindow : Window
         QuickLinks.Columns = ActualWidth < 1150 ? 2 : _prefs.CompactTiles || ActualWidth >= 1550 ? 3 : 2;
         if (WeekTimeline is not null)
             WeekTimeline.Columns = ActualWidth < 1250 ? 4 : 7;
+    }
+
+    private void Finder_Click(object sender, RoutedEventArgs e)
+    {
+        if (_legacy is null || _closing || _legacy.WpfModalOpen()) return;
+        var finder = new WorkspaceFinder(this, new[] { Home }.Concat(_pages).Where(Allowed).Distinct().Select(page => new Choice(page, page)).ToArray());
+        if (finder.ShowDialog() == true) Navigate(finder.SelectedPage);
     }
 
     private void Preferences_Click(object sender, RoutedEventArgs e)

@@ -38,7 +38,7 @@ public partial class LoginWindow : Window {
         try {
             // Only setup and change-password show the confirm box, so this check is skipped for
             // plain login.
-            if(_mode!=AuthMode.Login && Password.Password!=Confirm.Password) throw new ArgumentException("Passwords do not match.");
+            if(_mode!=AuthMode.SignIn && Password.Password!=Confirm.Password) throw new ArgumentException("Passwords do not match.");
             if(_mode==AuthMode.Setup) StoreAuth.CreateInitialAdmin(UserName.Text, DisplayNameBox.Text, Password.Password);
             else if(_mode==AuthMode.ChangePassword) StoreAuth.ChangePassword(Session ?? throw new InvalidOperationException("No account selected."), Password.Password);
             else Session = StoreAuth.Login(UserName.Text, Password.Password);
