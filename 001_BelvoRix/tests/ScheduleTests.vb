@@ -80,4 +80,17 @@ Public Class ScheduleTests
             Assert.Empty(watch.Seen)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub PaletteTileReadsBackFromItsDragTextAndForeignTextIsRefused()
+        Dim method = Function(name As String) GetType(PlannerPage).GetMethod(name, BindingFlags.Static Or BindingFlags.NonPublic)
+        Dim read = Function(text As String) CType(method("ReadTile").Invoke(Nothing, {New DataObject(DataFormats.UnicodeText, text)}), ShiftTile)
+        Dim dragged = CStr(method("EncodeTile").Invoke(Nothing, {New ShiftTile With {.Label = "Patrol • Night", .StartText = "1800", .EndText = "0600", .Notes = "Bring radio | keys"}}))
+        Dim tile = read(dragged)
+        Assert.Equal("Patrol • Night", tile.Label)
+        Assert.Equal("1800", tile.StartText)
+        Assert.Equal("Bring radio | keys", tile.Notes)
+        Assert.Null(read("Patrol 0600-1800"))
+        Assert.Null(read(dragged.Replace("|Auto|", "|Plaid|")))
+    End Sub
 End Class
