@@ -10,8 +10,8 @@ Imports System.Text.RegularExpressions
 Public Class MainForm
     Inherits WorkforceForm
 
-    ''' <summary>"Group|page|page…", in the order of the Menu &amp; workspace access settings.</summary>
-    Private Shared ReadOnly Groups As String() = {
+    ''' <summary>"Group|page|page…": the sidebar groups, also the cards of the Menu &amp; workspace access settings.</summary>
+    Friend Shared ReadOnly Groups As String() = {
         "Home|Overview|My Week|Operations Center",
         "Shifts & leave|Schedule|Open shifts & events|Time off",
         "Timekeeping|Timesheet|Time Clock",

@@ -59,15 +59,7 @@ Friend NotInheritable Class NavigationSettingsPage
 
         ' Each string is "Heading|page|page…". The first element becomes the card heading, and
         ' each later element becomes one checkbox.
-        Dim sectionGroups = {
-            "Home|Overview|My Week|Operations Center",
-            "Shifts & leave|Schedule|Open shifts & events|Time off",
-            "Timekeeping|Timesheet|Time Clock",
-            "People & HR|Employees|Inventory & Assets|Benefits|Roles",
-            "Payroll|Payroll",
-            "Administration|Feature settings|User accounts|Lists & settings|Pay periods|Backup & tools|Activity log",
-            "Help|Help|IT Support Center",
-            "Header icons|TALRENO Mail|Notifications"}
+        Dim sectionGroups = MainForm.Groups.Concat({"Header icons|TALRENO Mail|Notifications"})
         For Each group In sectionGroups
             Dim names = group.Split("|"c)
             ' The height is 40 plus 30 per page. For example, Timekeeping has two pages and gets
