@@ -389,8 +389,12 @@ Public Class MainForm
         Return allowedPages
     End Function
 
-    ''' <summary>False while a dialog is open or the open timesheet cannot save its pending edits.</summary>
+    ''' <summary>
+    ''' False while a dialog is open or the open timesheet cannot save its pending edits; a stopped
+    ''' session may always leave, as its edits can no longer be saved.
+    ''' </summary>
     Public Function WpfMayLeave() As Boolean
+        If stopped Then Return True
         If WpfModalOpen() Then Return False
         Dim sheet = If(current = "", Nothing, TryCast(pages(current), TimesheetPage))
         Return sheet Is Nothing OrElse sheet.SavePendingOnLeave()

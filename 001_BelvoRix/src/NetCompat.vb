@@ -1,9 +1,12 @@
 Imports System.Runtime.CompilerServices
 Imports System.Security.Cryptography
 Imports Org.BouncyCastle.Crypto
+Imports Org.BouncyCastle.Crypto.Digests
+Imports Org.BouncyCastle.Crypto.Encodings
 Imports Org.BouncyCastle.Crypto.Engines
 Imports Org.BouncyCastle.Crypto.Modes
 Imports Org.BouncyCastle.Crypto.Parameters
+Imports Org.BouncyCastle.Security
 
 ' .NET Framework 4.8 (and Mono) lacks these newer framework members. The classes below stand in
 ' the BelvoRix namespace in front of System.Security.Cryptography's, with only the members the
@@ -142,6 +145,38 @@ Friend NotInheritable Class AesGcm
 End Class
 
 Friend Module NetCompatExtensions
+    ''' <summary>
+    ''' RSA with OAEP-SHA256. Where the framework's RSA refuses that padding (Mono), BouncyCastle
+    ''' does the same OAEP (SHA-256, MGF1 SHA-256, empty label) with the key's own parameters.
+    ''' </summary>
+    <Extension>
+    Public Function EncryptOaepSha256(rsa As RSA, data As Byte()) As Byte()
+        Try
+            Return rsa.Encrypt(data, RSAEncryptionPadding.OaepSHA256)
+        Catch ex As CryptographicException
+            Return Oaep(True, DotNetUtilities.GetRsaPublicKey(rsa.ExportParameters(False)), data)
+        End Try
+    End Function
+
+    <Extension>
+    Public Function DecryptOaepSha256(rsa As RSA, data As Byte()) As Byte()
+        Try
+            Return rsa.Decrypt(data, RSAEncryptionPadding.OaepSHA256)
+        Catch ex As CryptographicException
+            Return Oaep(False, DotNetUtilities.GetRsaKeyPair(rsa.ExportParameters(True)).Private, data)
+        End Try
+    End Function
+
+    Private Function Oaep(encrypt As Boolean, key As ICipherParameters, data As Byte()) As Byte()
+        Dim cipher As New OaepEncoding(New RsaEngine(), New Sha256Digest(), New Sha256Digest(), Nothing)
+        cipher.Init(encrypt, key)
+        Try
+            Return cipher.ProcessBlock(data, 0, data.Length)
+        Catch ex As InvalidCipherTextException
+            Throw New CryptographicException(ex.Message, ex)
+        End Try
+    End Function
+
     <Extension>
     Public Function Contains(text As String, value As String, comparison As StringComparison) As Boolean
         Return text.IndexOf(value, comparison) >= 0

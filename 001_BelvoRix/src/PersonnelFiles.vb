@@ -126,7 +126,7 @@ Public NotInheritable Class PersonnelFiles
         Try
             Using rsa As RSA = cert.GetRSAPublicKey()
                 If rsa Is Nothing OrElse rsa.KeySize < 2048 Then Throw New InvalidOperationException("RSA 2048-bit or stronger is required.")
-                Dim wrapped As Byte() = rsa.Encrypt(aesKey, RSAEncryptionPadding.OaepSHA256)
+                Dim wrapped As Byte() = rsa.EncryptOaepSha256(aesKey)
                 ' VB array bounds are inclusive, so nonce(11) is 12 bytes, tag(15) is 16 bytes,
                 ' and cipher matches the plaintext length.
                 Dim nonce(11) As Byte, tag(15) As Byte, cipher(plain.Length - 1) As Byte
@@ -160,7 +160,7 @@ Public NotInheritable Class PersonnelFiles
             Dim wrapped() As Byte = br.ReadBytes(wrappedLength), nonce() As Byte = br.ReadBytes(12), tag() As Byte = br.ReadBytes(16), cipher() As Byte = br.ReadBytes(CInt(ms.Length - ms.Position))
             Using rsa As RSA = cert.GetRSAPrivateKey()
                 If rsa Is Nothing Then Throw New UnauthorizedAccessException("Personnel decryption key is unavailable.")
-                Dim aesKey() As Byte = rsa.Decrypt(wrapped, RSAEncryptionPadding.OaepSHA256)
+                Dim aesKey() As Byte = rsa.DecryptOaepSha256(wrapped)
                 Try
                     Dim plain(cipher.Length - 1) As Byte
                     Using aes As New AesGcm(aesKey, 16) : aes.Decrypt(nonce, cipher, tag, plain, context) : End Using

@@ -57,10 +57,10 @@ Partial Friend NotInheritable Class PersonnelPhotoEditor
             Dim scale = Math.Min(1.0R, 4096.0R / Math.Max(picture.Width, picture.Height))
             ' Math.Max keeps each side at least one pixel. A 1 x 10000 strip would scale to 0.41
             ' wide, which rounds to 0, so it is kept at 1.
-            source = New Bitmap(Math.Max(1, CInt(picture.Width * scale)), Math.Max(1, CInt(picture.Height * scale)), PixelFormat.Format24bppRgb)
+            source = New Bitmap(Math.Max(1, CInt(picture.Width * scale)), Math.Max(1, CInt(picture.Height * scale)), PixelFormat.Format32bppArgb)
             Using drawing = Graphics.FromImage(source)
-                ' The target has no alpha channel, so clearing to white first makes transparent
-                ' areas of the upload white.
+                ' The working copy is 32-bit because libgdiplus crashes rotating a 24-bit bitmap.
+                ' Clearing to opaque white first makes transparent areas of the upload white.
                 drawing.Clear(Color.White)
                 drawing.InterpolationMode = InterpolationMode.HighQualityBicubic
                 drawing.DrawImage(picture, New Rectangle(0, 0, source.Width, source.Height))

@@ -82,6 +82,11 @@ Friend NotInheritable Class PersonnelRecordForm
         AddHandler saveButton.Click, Sub() Guard(AddressOf SaveProfile)
         AddHandler photoButton.Click, Sub() Guard(AddressOf ChangePhoto)
         AddHandler reload.Click, Sub() Guard(AddressOf LoadProfile)
+        If session.Role = "Administrator" Then
+            Dim storage = UiKit.Button("Storage setup", False, 140)
+            bar.Controls.Add(storage)
+            AddHandler storage.Click, Sub() Guard(AddressOf OpenStorageSetup)
+        End If
         Dim fields As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .AutoScroll = True, .BackColor = Color.White, .Padding = New Padding(12)}
         fields.Controls.Add(Section("Roster"))
         For Each fieldName In RosterFields : fields.Controls.Add(Field(fieldName, NewEditor(fieldName))) : Next
@@ -167,6 +172,13 @@ Friend NotInheritable Class PersonnelRecordForm
             End Using
         End If
         LoadProfile()
+    End Sub
+
+    ''' <summary>The personnel storage setup, opened by an administrator with the vault unlocked.</summary>
+    Private Sub OpenStorageSetup()
+        Using setup As New PersonnelStorageForm(session)
+            If setup.ShowDialog(Me) = DialogResult.OK Then LoadProfile()
+        End Using
     End Sub
 
     Private Sub LoadProfile()

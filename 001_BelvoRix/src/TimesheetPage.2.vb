@@ -164,14 +164,15 @@ Partial Public NotInheritable Class TimesheetPage
         AddHandler grid.CellValidating, AddressOf ValidateCell
         AddHandler grid.CellBeginEdit, AddressOf GuardPunchEdit
         AddHandler grid.CurrentCellDirtyStateChanged, AddressOf CommitCheckboxEdit
+        AddHandler grid.CellContentClick, AddressOf CommitCheckboxEdit
         ' Errors from bad cell values are swallowed, so failed conversions do not raise the grid's
         ' default error dialog.
         AddHandler grid.DataError, Sub(sender As Object, args As DataGridViewDataErrorEventArgs) args.ThrowException = False
         AddHandler grid.RowPrePaint, AddressOf ShadeRows
         AddHandler grid.CellPainting, AddressOf PaintLockedCheckbox
 
-        ' Row locks are applied again after every binding pass, including the ResetBindings calls
-        ' in ResetSectionBindings.
+        ' Row locks are applied again after every binding pass; the callers of
+        ' ResetSectionBindings apply them again themselves.
         AddHandler grid.DataBindingComplete, Sub() ApplyRowLocks()
         WireGridWheel(grid)
         Return grid
@@ -253,7 +254,10 @@ Partial Public NotInheritable Class TimesheetPage
     ''' </summary>
     Private Sub CommitCheckboxEdit(sender As Object, args As EventArgs)
         Dim grid = TryCast(sender, DataGridView)
-        If grid IsNot Nothing AndAlso grid.IsCurrentCellDirty Then
+        ' Mono's grid raises no dirty-state change for a checkbox click and keeps the cell clean, so
+        ' the content click runs this too while the ticked value differs from the bound one.
+        If grid IsNot Nothing AndAlso (grid.IsCurrentCellDirty OrElse (TypeOf grid.CurrentCell Is DataGridViewCheckBoxCell AndAlso
+                                       Not Equals(grid.CurrentCell.EditedFormattedValue, grid.CurrentCell.Value))) Then
             Dim cell = grid.CurrentCell
             ' The conditions are checked before CommitEdit, against the cell that is current at
             ' that moment, and then applied only if the commit succeeds.
@@ -453,12 +457,16 @@ Partial Public NotInheritable Class TimesheetPage
     End Sub
 
     ''' <summary>
-    ''' ResetBindings redraws the existing lists without rebuilding them, so records added to or
-    ''' removed from rowsSource do not appear here until RebindSectionLists runs.
+    ''' Resetting each item redraws the existing lists without rebuilding them, so records added to
+    ''' or removed from rowsSource do not appear here until RebindSectionLists runs.
     ''' </summary>
     Private Sub ResetSectionBindings()
-        If topRows IsNot Nothing Then topRows.ResetBindings()
-        If bottomRows IsNot Nothing Then bottomRows.ResetBindings()
+        ' Each item is reset rather than the whole list: Mono's grid fails a list reset while its
+        ' current row is past the first.
+        For Each rows In {topRows, bottomRows}
+            If rows Is Nothing Then Continue For
+            For index = 0 To rows.Count - 1 : rows.ResetItem(index) : Next
+        Next
         FitSections()
     End Sub
 

@@ -34,9 +34,16 @@ Friend Class WorkforceDatePicker
     End Sub
 End Class
 
-''' <summary>The combo box UiKit.Combo returns.</summary>
+''' <summary>
+''' The combo box UiKit.Combo returns. Its own BindingContext binds a DataSource at once, so
+''' SelectedValue can be matched before the box is on a form.
+''' </summary>
 Friend Class WorkforceCombo
     Inherits ComboBox
+
+    Public Sub New()
+        BindingContext = New BindingContext()
+    End Sub
 End Class
 
 ''' <summary>The flow panel UiKit.Toolbar returns.</summary>

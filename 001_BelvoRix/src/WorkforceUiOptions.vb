@@ -4,10 +4,14 @@ Friend NotInheritable Class WorkforceGrid
 
     ''' <summary>
     ''' Double buffering keeps the default cell paint and the custom rules and pills drawn over it
-    ''' from flickering as one frame.
+    ''' from flickering as one frame. Its own BindingContext makes the columns of a DataSource at
+    ''' once, before the grid is on a form; the handle is made first because Mono's grid rebuilds
+    ''' generated columns, and drops their formats, when its handle is created.
     ''' </summary>
     Public Sub New()
         DoubleBuffered = True
+        BindingContext = New BindingContext()
+        CreateHandle()
     End Sub
 
     ''' <summary>

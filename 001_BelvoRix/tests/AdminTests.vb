@@ -66,4 +66,17 @@ Public Class AdminTests
         Assert.Empty(CommunicationStore.Mailbox(worker, "Inbox", "", False).Rows)
         Assert.True(New IO.FileInfo(copy & ".2").Length > 0)
     End Sub
+
+    <Fact>
+    Public Sub ReopenedDraftKeepsItsRecipient()
+        StoreAuth.AddAccount(admin, "al.abel", "Temporary1234!", "Payroll", Nothing)
+        CommunicationStore.SaveDraft(admin, worker.Id, "Friday", "Swap shifts?")
+        Dim saves = 0
+        Using watch As New DialogWatch With {.Act = Sub(d) If DialogWatch.Click(d, "Save draft") Then saves += 1}, host As New Form, page As New CommunicationPage(admin, True)
+            host.Controls.Add(page) : host.Show()
+            DialogWatch.Click(page, "Drafts")
+        End Using
+        Assert.Equal(1, saves)
+        Assert.Equal(worker.Id, CLng(CommunicationStore.Draft(admin).Rows(0)("RecipientId")))
+    End Sub
 End Class

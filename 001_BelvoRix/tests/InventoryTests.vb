@@ -44,4 +44,22 @@ Public Class InventoryTests
         AssetStore.ChangeLifecycle(admin, car, Revision(admin, car), "Disposed", "Totalled")
         Assert.Equal("Disposed", AssetStore.List(admin).AsEnumerable().Single(Function(r) CLng(r("Id")) = car)("Status"))
     End Sub
+
+    <Fact>
+    Public Sub InventorySummaryShowsMoneyAsCurrency()
+        Dim admin = TestDatabase.Administrator()
+        AssetStore.Save(admin, 0, 0, "R-9", "Radio", "Radios", "Patrol", "RX-9", "", "", "Good", "Armory", "", "", "", "Available", 1200.5D, Nothing)
+        Dim shown = ""
+        Dim read = Sub(d As Form)
+                       Dim grid = DialogWatch.Find(Of DataGridView)(d)
+                       shown = CStr(grid.Rows(0).Cells("Known cost").FormattedValue)
+                       d.Close()
+                   End Sub
+        Using watch As New DialogWatch With {.Act = read}, host As New Form, page As New AssetPage(admin)
+            host.Controls.Add(page) : host.Show()
+            ' The action sits in the page's "More actions" menu, which runs the hidden button's action.
+            CType(DialogWatch.Find(Of Button)(page, Function(b) b.Text = "Inventory summary").Tag, Action).Invoke()
+        End Using
+        Assert.Equal(String.Format("{0:C2}", 1200.5D), shown)
+    End Sub
 End Class

@@ -27,4 +27,25 @@ Public Class OperationsTests
         Assert.Empty(SignatureStore.ForPrint(admin, "Operations", id))
         Assert.Equal("In progress", task(worker)("Status"))
     End Sub
+
+    <Fact>
+    Public Sub EditingAnAssignmentKeepsItsEmployee()
+        Dim admin = TestDatabase.Administrator()
+        TestDatabase.AddEmployee(admin, "811", "Ann", "Abbott")
+        Dim emp = TestDatabase.AddEmployee(admin, "812", "John", "Smith")
+        Dim id = OperationsStore.Create(admin, emp, "General assignment", "Check the radios", "Every charger", Date.Today.AddDays(3), "Normal")
+        Dim revision = CInt(OperationsStore.Tasks(admin).AsEnumerable().Single()("Revision"))
+        Dim fill = Sub(d As Form)
+                       DialogWatch.Find(Of TextBox)(d, Function(t) t.Multiline AndAlso t.Text = "").Text = "Priority review"
+                       DialogWatch.Click(d, "Save")
+                   End Sub
+        Using watch As New DialogWatch With {.Act = fill}, host As New Form, page As New OperationsPage(admin)
+            host.Controls.Add(page) : host.Show()
+            page.ResumeWorkspace()
+            DialogWatch.Click(page, "Edit assignment")
+        End Using
+        Dim task = OperationsStore.Tasks(admin).AsEnumerable().Single(Function(r) CLng(r("Id")) = id)
+        Assert.Equal(emp, CLng(task("EmployeeId")))
+        Assert.Equal(revision + 1, CInt(task("Revision")))
+    End Sub
 End Class

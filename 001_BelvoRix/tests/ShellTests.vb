@@ -1,3 +1,5 @@
+Imports System.Reflection
+
 Public Class ShellTests
     <Fact>
     Public Sub AdministratorShellOpensEveryAllowedPage()
@@ -38,6 +40,25 @@ Public Class ShellTests
             Assert.Equal("My Week", main.WpfCurrentPage())
             Assert.False(main.OpenNotification("Leave", "No request number here"))
             Assert.Empty(watch.Seen)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StoppedSessionMayLeaveATimesheetEditItCanNoLongerSave()
+        Dim admin = TestDatabase.Administrator()
+        TestDatabase.AddEmployee(admin, "103", "Avery", "Stone")
+        Dim hr = TestDatabase.SignIn(admin, "hr.lead", "HR")
+        Using watch As New DialogWatch(), main As New MainForm(hr, False)
+            main.Show()
+            Assert.True(main.WpfNavigate("Timesheet"))
+            Dim sheet = DialogWatch.Find(Of TimesheetPage)(main)
+            Dim top = CType(GetType(TimesheetPage).GetField("topGrid", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(sheet), DataGridView)
+            CType(top.Rows(0).DataBoundItem, TimeEntryRecord).Reason = "Court appearance"
+            ' An administrator's change to the HR role's permissions ends the session; the shell sees it at its next check.
+            RolePolicies.Save(admin, "HR", RolePolicies.ExistingScope, {"EditPay"}, False)
+            GetType(MainForm).GetMethod("CheckSession", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(main, Nothing)
+            Assert.True(main.WpfSessionStopped)
+            Assert.True(main.WpfMayLeave())
         End Using
     End Sub
 End Class

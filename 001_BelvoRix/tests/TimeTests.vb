@@ -125,4 +125,52 @@ Public Class TimeTests
         Assert.Equal("Approved", WorkforceStore.Requests(admin).AsEnumerable().Single()("Status"))
         Assert.Equal(1, WorkforceStore.Blocks(admin, employee, day, day).Rows.Count)
     End Sub
+    <Fact>
+    Public Sub DailyEntryOnASecondSectionDayShowsItsValuesInTheGrid()
+        ' Section 2 opens for entry once every date of section 1 is filled in.
+        FillFirstSection()
+        Dim apply = Sub(d As Form)
+                        If Not TypeOf d Is EditorDialog Then Return
+                        Dim caption = DialogWatch.Find(Of Label)(d, Function(l) l.Text = "Explanation / notes")
+                        DialogWatch.Find(Of TextBox)(d, Function(t) t.Top > caption.Top AndAlso t.Top < caption.Bottom + 30).Text = "Court appearance"
+                        DialogWatch.Click(d, "Apply changes")
+                    End Sub
+        Using watch As New DialogWatch With {.Act = apply}, host As New Form With {.Size = New Size(1400, 900)}, page As New TimesheetPage(admin)
+            page.Dock = DockStyle.Fill : host.Controls.Add(page) : host.Show()
+            Application.DoEvents()
+            Dim bottom = CType(GetType(TimesheetPage).GetField("bottomGrid", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(page), DataGridView)
+            bottom.CurrentCell = bottom.Rows(3).Cells("DateLabel")
+            GetType(TimesheetPage).GetMethod("EditDay", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(page, {bottom, EventArgs.Empty})
+            Application.DoEvents()
+            Assert.Equal("Court appearance", CType(bottom.Rows(3).DataBoundItem, TimeEntryRecord).Reason)
+            Assert.Equal("Court appearance", bottom.Rows(3).Cells("Reason").FormattedValue)
+            Assert.Equal(3, bottom.CurrentCell.RowIndex)
+            Assert.Empty(watch.Seen)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OffTickedInTheGridStaysManualAndOffWhenTheSheetIsOpenedAgain()
+        Dim grid = Function(page As TimesheetPage) CType(GetType(TimesheetPage).GetField("topGrid", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(page), DataGridView)
+        Dim day As Date
+        Using watch As New DialogWatch(), host As New Form With {.Size = New Size(1400, 900)}, page As New TimesheetPage(admin)
+            page.Dock = DockStyle.Fill : host.Controls.Add(page) : host.Show()
+            Application.DoEvents()
+            Dim top = grid(page)
+            day = CType(top.Rows(2).DataBoundItem, TimeEntryRecord).WorkDate
+            ' A left click on the OFF box of the third day, as the grid receives it from the mouse.
+            Dim box = top.GetCellDisplayRectangle(top.Columns("IsOff").Index, 2, False)
+            Dim click As New MouseEventArgs(MouseButtons.Left, 1, box.X + box.Width \ 2, box.Y + box.Height \ 2, 0)
+            For Each name In {"OnMouseDown", "OnMouseUp", "OnMouseClick"}
+                GetType(DataGridView).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(top, {click})
+            Next
+            Assert.True(page.SavePendingOnLeave())
+            Assert.Empty(watch.Seen)
+        End Using
+        Using page As New TimesheetPage(admin)
+            Dim record = grid(page).Rows.Cast(Of DataGridViewRow)().Select(Function(r) CType(r.DataBoundItem, TimeEntryRecord)).Single(Function(r) r.WorkDate = day)
+            Assert.True(record.IsOff)
+            Assert.Equal("Manual", record.RestMode)
+        End Using
+    End Sub
 End Class

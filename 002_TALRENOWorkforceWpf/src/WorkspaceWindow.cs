@@ -325,6 +325,7 @@ public partial class WorkspaceWindow : Window
             text.Children.Add(new TextBlock { Text = Info[name].Description, FontSize = 11, Foreground = BrushOf("Muted"), TextWrapping = TextWrapping.Wrap });
             inner.Children.Add(text);
             var tile = new Button { Style = (Style)FindResource("SecondaryButton"), Content = inner, HorizontalContentAlignment = HorizontalAlignment.Left, Margin = new Thickness(0, 0, 8, 8), Padding = new Thickness(14), MinHeight = 77 };
+            tile.SetResourceReference(EffectProperty, "CardShadow");
             tile.Click += (_, _) => Navigate(name);
             QuickLinks.Children.Add(tile);
         }
