@@ -5,13 +5,25 @@ Friend NotInheritable Class WorkforceGrid
     ''' <summary>
     ''' Double buffering keeps the default cell paint and the custom rules and pills drawn over it
     ''' from flickering as one frame. Its own BindingContext makes the columns of a DataSource at
-    ''' once, before the grid is on a form; the handle is made first because Mono's grid rebuilds
-    ''' generated columns, and drops their formats, when its handle is created.
+    ''' once, before the grid is on a form.
     ''' </summary>
     Public Sub New()
         DoubleBuffered = True
         BindingContext = New BindingContext()
-        CreateHandle()
+    End Sub
+
+    ''' <summary>
+    ''' Mono's grid binds again when its handle is made and generates its columns anew; the header,
+    ''' style and visibility given to the columns before that are put back on the new ones.
+    ''' </summary>
+    Protected Overrides Sub OnHandleCreated(e As EventArgs)
+        Dim kept = Columns.Cast(Of DataGridViewColumn)().ToList()
+        MyBase.OnHandleCreated(e)
+        For Each column In Columns.Cast(Of DataGridViewColumn)().Except(kept).ToList()
+            Dim before = kept.FirstOrDefault(Function(c) c.Name = column.Name)
+            If before Is Nothing Then Continue For
+            column.HeaderText = before.HeaderText : column.DefaultCellStyle = before.DefaultCellStyle : column.Visible = before.Visible
+        Next
     End Sub
 
     ''' <summary>
