@@ -435,7 +435,7 @@ Public Class MainForm
     End Property
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
-        If Not stopped AndAlso Not WpfMayLeave() Then e.Cancel = True
+        If Not WpfMayLeave() Then e.Cancel = True
         MyBase.OnFormClosing(e)
     End Sub
 

@@ -118,6 +118,16 @@ Public Class PersonnelTests
         End Try
     End Sub
 
+    ''' <summary>Opens the record, presses its "Storage setup" button with act answering the dialogs, and returns the dialogs closed unanswered.</summary>
+    Private Shared Function StorageSetup(admin As UserSession, emp As Long, act As Action(Of Form)) As List(Of String)
+        Using watch As New DialogWatch With {.Act = act}, record As New PersonnelRecordForm(admin, emp)
+            record.Show()
+            Application.DoEvents()
+            DialogWatch.Click(record, "Storage setup")
+            Return watch.Seen
+        End Using
+    End Function
+
     <Fact>
     Public Sub StorageSetupRewrapsTheVaultKeyForAWindowsGroup()
         Try
@@ -132,12 +142,7 @@ Public Class PersonnelTests
                                 DialogWatch.Click(d, "Continue")
                             End If
                         End Sub
-            Using watch As New DialogWatch With {.Act = setup}, record As New PersonnelRecordForm(admin, emp)
-                record.Show()
-                Application.DoEvents()
-                DialogWatch.Click(record, "Storage setup")
-                Assert.Empty(watch.Seen)
-            End Using
+            Assert.Empty(StorageSetup(admin, emp, setup))
             Assert.Single(IO.Directory.GetFiles(folder, "vault-windows-key-backup-*.bin"))
             Assert.Contains(StoreHR.AuditRows(admin).AsEnumerable(), Function(r) CStr(r("Action")) = "PersonnelVaultWindowsAccess")
             PersonnelFiles.LockVault()
@@ -166,12 +171,8 @@ Public Class PersonnelTests
                                  DialogWatch.Find(Of TextBox)(d, Function(t) t.UseSystemPasswordChar AndAlso t.Visible).Text = attempt
                                  DialogWatch.Click(d, "Unlock passphrase")
                              End Sub
-                Using watch As New DialogWatch With {.Act = unlock}, record As New PersonnelRecordForm(admin, emp)
-                    record.Show()
-                    Application.DoEvents()
-                    DialogWatch.Click(record, "Storage setup")
-                    If attempt = phrase Then Assert.Empty(watch.Seen) Else Assert.Contains(watch.Seen, Function(m) m.Contains("Incorrect vault passphrase"))
-                End Using
+                Dim seen = StorageSetup(admin, emp, unlock)
+                If attempt = phrase Then Assert.Empty(seen) Else Assert.Contains(seen, Function(m) m.Contains("Incorrect vault passphrase"))
             Next
             Assert.Contains(StoreHR.AuditRows(admin).AsEnumerable(), Function(r) CStr(r("Action")) = "PersonnelVaultUnlocked")
         Finally
