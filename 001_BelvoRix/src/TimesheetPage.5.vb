@@ -236,8 +236,10 @@ Partial Public NotInheritable Class TimesheetPage
                               row.OtherEntryHours = otherHours.Value
                           End Sub, "Apply changes")
             If editor.ShowDialog(Me) = DialogResult.OK Then
-                ' After the changes are applied, the rows are rebound and relocked, and the totals
-                ' are refreshed, which also queues an autosave.
+                ' After the changes are applied, the row is computed as a cell edit computes it, the
+                ' rows are rebound and relocked, and the totals are refreshed, which also queues an
+                ' autosave.
+                UpdateTotal(grid, New DataGridViewCellEventArgs(grid.Columns("Reason").Index, grid.CurrentRow.Index))
                 ResetSectionBindings()
                 ApplyRowLocks()
                 RefreshTotals()

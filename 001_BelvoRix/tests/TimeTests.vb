@@ -131,8 +131,13 @@ Public Class TimeTests
         FillFirstSection()
         Dim apply = Sub(d As Form)
                         If Not TypeOf d Is EditorDialog Then Return
-                        Dim caption = DialogWatch.Find(Of Label)(d, Function(l) l.Text = "Explanation / notes")
-                        DialogWatch.Find(Of TextBox)(d, Function(t) t.Top > caption.Top AndAlso t.Top < caption.Bottom + 30).Text = "Court appearance"
+                        Dim below = Function(text As String)
+                                        Dim caption = DialogWatch.Find(Of Label)(d, Function(l) l.Text = text)
+                                        Return Function(c As Control) c.Top > caption.Top AndAlso c.Top < caption.Bottom + 30
+                                    End Function
+                        DialogWatch.Find(Of TextBox)(d, below("Explanation / notes")).Text = "Court appearance"
+                        DialogWatch.Find(Of NumericUpDown)(d, below("Actual shift hours (exclude OT; old total requires review)")).Value = 6D
+                        DialogWatch.Find(Of NumericUpDown)(d, below("Vacation")).Value = 2D
                         DialogWatch.Click(d, "Apply changes")
                     End Sub
         Using watch As New DialogWatch With {.Act = apply}, host As New Form With {.Size = New Size(1400, 900)}, page As New TimesheetPage(admin)
@@ -145,6 +150,10 @@ Public Class TimeTests
             Assert.Equal("Court appearance", CType(bottom.Rows(3).DataBoundItem, TimeEntryRecord).Reason)
             Assert.Equal("Court appearance", bottom.Rows(3).Cells("Reason").FormattedValue)
             Assert.Equal(3, bottom.CurrentCell.RowIndex)
+            ' The applied day counts at once: 6 actual hours and 2 vacation, beside 14 days of 8 hours.
+            Assert.Equal("8", bottom.Rows(3).Cells("WorkedHours").FormattedValue)
+            Dim summary = CType(GetType(TimesheetPage).GetField("summaryLine", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(page), Label)
+            Assert.StartsWith("Worked + leave 120h  |  Actual duty 118h", summary.Text)
             Assert.Empty(watch.Seen)
         End Using
     End Sub
