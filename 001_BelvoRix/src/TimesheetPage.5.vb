@@ -236,13 +236,12 @@ Partial Public NotInheritable Class TimesheetPage
                               row.OtherEntryHours = otherHours.Value
                           End Sub, "Apply changes")
             If editor.ShowDialog(Me) = DialogResult.OK Then
-                ' After the changes are applied, the row is computed as a cell edit computes it, the
-                ' rows are rebound and relocked, and the totals are refreshed, which also queues an
+                ' After the changes are applied, the rows are rebound and relocked, and the row is
+                ' computed as a cell edit computes it, which refreshes the totals and queues an
                 ' autosave.
-                UpdateTotal(grid, New DataGridViewCellEventArgs(grid.Columns("Reason").Index, grid.CurrentRow.Index))
                 ResetSectionBindings()
                 ApplyRowLocks()
-                RefreshTotals()
+                UpdateTotal(grid, New DataGridViewCellEventArgs(grid.Columns("Reason").Index, grid.CurrentRow.Index))
             End If
         End Using
     End Sub
