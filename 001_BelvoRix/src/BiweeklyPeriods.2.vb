@@ -17,9 +17,9 @@ Public Module BiweeklyPeriods
     Public Sub EnsureHorizon(c As SqliteConnection, throughDate As Date)
         Dim latestStart = CType(Database.Scalar(c, "SELECT StartDate FROM PayPeriods ORDER BY StartDate DESC LIMIT 1"), String)
         ' StartDate is stored as yyyy-MM-dd text, so it is parsed with the invariant culture. The
-        ' next candidate begins 14 days after the newest stored start, and the anchor is used only
+        ' next candidate begins 28 days after the newest stored start, and the anchor is used only
         ' when PayPeriods is empty.
-        Dim nextStart = If(Not String.IsNullOrEmpty(latestStart), Date.ParseExact(latestStart, "yyyy-MM-dd", CultureInfo.InvariantCulture).AddDays(14), _anchor)
+        Dim nextStart = If(Not String.IsNullOrEmpty(latestStart), Date.ParseExact(latestStart, "yyyy-MM-dd", CultureInfo.InvariantCulture).AddDays(28), _anchor)
         Dim targetEnd = throughDate.AddYears(3)
 
         While nextStart <= targetEnd
@@ -73,14 +73,15 @@ Public Module BiweeklyPeriods
                 ' This audit carries no actor. That keeps automatic rows from counting as HR /
                 ' admin entered, because RepairPeriodConflict and AdminPayPeriods both require
                 ' ActorUserId to be present.
-                Database.Audit(c, Nothing, "AddPeriod", "PayPeriod", CStr(Database.Scalar(c, "SELECT last_insert_rowid()")),
+                Dim periodId = CType(Database.Scalar(c, "SELECT last_insert_rowid()"), Long)
+                Database.Audit(c, Nothing, "AddPeriod", "PayPeriod", CStr(periodId),
                                Database.Iso(nextStart) & " through " & Database.Iso(nextStart.AddDays(27)), "", "Unconfirmed")
                 Dim udateCount = Database.Execute(c,
                                "UPDATE PayPeriodGenerationLog SET Outcome='Resolved',Reason='Created and locked as an unconfirmed automatic row.',CreatedPeriodId=@period,AttemptedUtc=@now WHERE Id=@id",
-                               "@id", attemptId, "@now", Database.NowUtc(), "@period", CType(Database.Scalar(c, "SELECT last_insert_rowid()"), Long))
+                               "@id", attemptId, "@now", Database.NowUtc(), "@period", periodId)
             End If
 
-            nextStart = nextStart.AddDays(14)
+            nextStart = nextStart.AddDays(28)
         End While
     End Sub
 
