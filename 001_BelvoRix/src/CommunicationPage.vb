@@ -65,7 +65,13 @@ Public NotInheritable Class CommunicationPage
                                                   ' it off is saved at once.
                                                   If allowToggle.Checked AndAlso MessageBox.Show(Me, "Enable this override for your administrator account? Every void requires a reason and is audited.", "Leave void permission", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) <> DialogResult.Yes Then allowToggle.Checked = False : Return
                                                   CommunicationStore.SetVoidPermission(s, allowToggle.Checked)
-                                              Catch ex As Exception : allowToggle.Checked = CommunicationStore.MayVoid(s) : UiKit.ErrorBox(ex)
+                                              Catch ex As Exception
+                                                  Try
+                                                      allowToggle.Checked = CommunicationStore.MayVoid(s)
+                                                  Catch
+                                                      allowToggle.Checked = Not allowToggle.Checked
+                                                  End Try
+                                                  UiKit.ErrorBox(ex)
                                               End Try
                                           End Sub
             bar.Controls.Add(allowToggle)
