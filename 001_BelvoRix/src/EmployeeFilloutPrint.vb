@@ -91,8 +91,8 @@ Friend NotInheritable Class EmployeeFilloutPrint
         ' Printing accordingly begins on the first date of the requested complete
         ' 14-day section; it never forces a selected historical date into the
         ' preceding anchored block.
-        Dim first = periodStart.AddDays((requested - periodStart).Days \ 14 * 14)
-        ' If the period starts on the 1st and the user picks the 20th, then 19 \ 14 * 14 = 14. The
+        Dim first = periodStart.AddDays(((requested - periodStart).Days \ 14) * 14)
+        ' If the period starts on the 1st and the user picks the 20th, then (19 \ 14) * 14 = 14. The
         ' block therefore starts on the 15th and needs the 28th to be inside the period, or
         ' printing is refused.
         If first.AddDays(13) > periodEnd Then Throw New InvalidOperationException("This historical period does not contain a complete 14-day section. Select a complete biweekly period.")
