@@ -125,7 +125,7 @@ Public NotInheritable Class AuditPage
     Private Sub Detail()
         Dim id = SelectedId("Id")
         Dim row = StoreHR.AuditDetail(Session, id)
-        Using panel As New WorkforceForm() With {.Text = "Audit change " & id, .Size = New Size(1000, 690), .StartPosition = FormStartPosition.CenterParent, .BackColor = UiKit.Background}
+        Using mono As New Font("Consolas", 10), panel As New WorkforceForm() With {.Text = "Audit change " & id, .Size = New Size(1000, 690), .StartPosition = FormStartPosition.CenterParent, .BackColor = UiKit.Background}
             ' The heading combines action and entity type as the title, with time and detail as
             ' the subtitle. Each of these columns must hold a value, because CStr of a DBNull
             ' field raises InvalidCastException.
@@ -138,7 +138,7 @@ Public NotInheritable Class AuditPage
                 ' A monospaced font with word wrap off and both scroll bars keeps long stored
                 ' values in their original line layout. Read-only means the audit text can be
                 ' inspected and copied but not altered.
-                page.Controls.Add(New TextBox() With {.Multiline = True, .ScrollBars = ScrollBars.Both, .Dock = DockStyle.Fill, .Font = New Font("Consolas", 10), .ReadOnly = True, .WordWrap = False, .Text = CStr(row(field))})
+                page.Controls.Add(New TextBox() With {.Multiline = True, .ScrollBars = ScrollBars.Both, .Dock = DockStyle.Fill, .Font = mono, .ReadOnly = True, .WordWrap = False, .Text = CStr(row(field))})
                 tabs.TabPages.Add(page)
             Next
             ' The tabs are added before the heading, the same ordering as on the help page, so the
