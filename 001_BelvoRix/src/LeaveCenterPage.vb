@@ -24,6 +24,7 @@ Public NotInheritable Class LeaveCenterPage
     ''' </summary>
     Private correctionEnabled As Boolean, voidAllowed As Boolean
     Private ReadOnly exports() As Button
+    Private ReadOnly historyToggle As Button
     ''' <summary>
     ''' month is always the first day of the displayed month. selectedDay seeds new requests.
     ''' allRequests is the shared source for every grid and count, and stays Nothing until the first
@@ -52,6 +53,7 @@ Public NotInheritable Class LeaveCenterPage
         newAction = UiKit.Button("+ Add time off", True, 135) : newAction.Visible = WorkforceStore.CanPlan(s) OrElse s.Role = "Employee"
         Dim refresh = UiKit.Button("Refresh", False, 85)
         Dim toggle = UiKit.Button("View history", False, 108)
+        historyToggle = toggle
         b.Controls.AddRange({newAction, toggle, c, f, d, title, refresh})
         ' Flips between the pending queue and full history. Setting statusFilter also raises its
         ' own change handler, so BindQueue runs twice. The second toggle handler added further
@@ -362,7 +364,7 @@ Public NotInheritable Class LeaveCenterPage
     ''' </summary>
     Friend Sub OpenRequestById(id As Long)
         workspaceTabs.SelectedTab = requestTab
-        historyMode = False
+        historyMode = False : historyToggle.Text = "View history"
         statusFilter.SelectedItem = "All" : employeeFilter.Clear() : monthOnly.Checked = False : payFilter.SelectedIndex = 0
         Reload()
         For Each row As DataGridViewRow In requests.Rows
