@@ -150,7 +150,7 @@ Friend NotInheritable Class LocalOfficeRender
                         Catch
                         End Try
                     End If
-                    app.Quit()
+                    If ext <> ".pptx" OrElse app.Presentations.Count = 0 Then app.Quit()
                 Catch
                 Finally
                     If Marshal.IsComObject(app) Then Marshal.FinalReleaseComObject(app)

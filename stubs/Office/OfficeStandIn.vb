@@ -44,22 +44,34 @@ Public NotInheritable Class PowerPointApplication
     Public ReadOnly Property Presentations As New OfficeFiles()
 End Class
 
-''' <summary>Documents, Workbooks and Presentations: Open gives the opened file.</summary>
+''' <summary>Documents, Workbooks and Presentations: Open gives the opened file; Count the files still open.</summary>
 Public NotInheritable Class OfficeFiles
+    Friend ReadOnly Opened As New List(Of OfficeFile)
+
+    Public ReadOnly Property Count As Integer
+        Get
+            Return Opened.Count
+        End Get
+    End Property
+
     Public Function Open(FileName As String, Optional ConfirmConversions As Object = Nothing, Optional [ReadOnly] As Object = Nothing,
                          Optional AddToRecentFiles As Object = Nothing, Optional Visible As Object = Nothing, Optional OpenAndRepair As Object = Nothing,
                          Optional UpdateLinks As Object = Nothing, Optional AddToMru As Object = Nothing) As OfficeFile
         If Not File.Exists(FileName) Then Throw New FileNotFoundException("Document not found.", FileName)
-        Return New OfficeFile(FileName)
+        Dim document = New OfficeFile(FileName, Me)
+        Opened.Add(document)
+        Return document
     End Function
 End Class
 
 ''' <summary>An opened document; its PDF export runs LibreOffice.</summary>
 Public NotInheritable Class OfficeFile
     Private ReadOnly source As String
+    Private ReadOnly owner As OfficeFiles
 
-    Friend Sub New(source As String)
+    Friend Sub New(source As String, owner As OfficeFiles)
         Me.source = source
+        Me.owner = owner
     End Sub
 
     ''' <summary>Word: (OutputFileName, ExportFormat 17 = PDF); Excel: (Type 0 = PDF, Filename).</summary>
@@ -74,6 +86,7 @@ Public NotInheritable Class OfficeFile
     End Sub
 
     Public Sub Close(Optional SaveChanges As Object = Nothing)
+        owner.Opened.Remove(Me)
     End Sub
 End Class
 
