@@ -1065,6 +1065,8 @@ Friend NotInheritable Class OnboardingPanel
             dialog.Submit(
                 Sub()
                     If confirm.Checked = False Then Throw New InvalidOperationException("Confirm shared publication.")
+                    If AllowWrite() = False Then Throw New OperationCanceledException(
+                        "Save or discard the other personnel edits before changing the template.")
                     ' A new field is published with template revision -1 and with source Nothing,
                     ' so TextOf gives an empty Id.
                     OnboardingStore.Publish(session, emp, TextOf(source, "Id"),
@@ -1073,7 +1075,10 @@ Friend NotInheritable Class OnboardingPanel
                                             labelBox.Text, responsible.Text, kind.Text, category.Text, False,
                                             scope.Text = "Current employee only")
                 End Sub, "Publish field")
-            If dialog.ShowDialog(Me) = DialogResult.OK Then Reload()
+            If dialog.ShowDialog(Me) = DialogResult.OK Then
+                NotifyWrite()
+                Reload()
+            End If
         End Using
     End Sub
 
@@ -1088,12 +1093,16 @@ Friend NotInheritable Class OnboardingPanel
         If HasPendingChanges Then Throw New InvalidOperationException(
             "Save pending field edits before archiving a template item.")
         If FormDeleteConfirmation.Ask(Me, "Shared checklist item: " & TextOf(source, "Label")) = False Then Exit Sub
+        If AllowWrite() = False Then
+            Throw New OperationCanceledException("Save or discard the other personnel edits before archiving a template item.")
+        End If
         ' The same Publish call as EditTemplate, resending the row's current values with the
         ' archive flag set to True and scope set to all employees.
         OnboardingStore.Publish(session, emp, CStr(source("Id")), CInt(source("TemplateRevision")),
                                 CStr(source("Section")), CInt(source("SortOrder")),
                                 CStr(source("Label")), CStr(source("Responsible")),
                                 CStr(source("FieldKind")), CStr(source("AssetCategory")), True, False)
+        NotifyWrite()
         Reload()
     End Sub
 
