@@ -19,9 +19,9 @@ Public NotInheritable Class PasswordSecurity
 	Public Shared Function Verify(password As String, salt As String, hash As String) As Boolean
 		Try
 			Dim expected = Convert.FromBase64String(hash)
-			' The derived length follows the stored hash, and malformed Base64 is caught and
+			' The derived hash is always 32 bytes, and malformed Base64 is caught and
 			' returned as a failed match.
-			Dim actual = Rfc2898DeriveBytes.Pbkdf2(password, Convert.FromBase64String(salt), WorkFactor, HashAlgorithmName.SHA256, expected.Length)
+			Dim actual = Rfc2898DeriveBytes.Pbkdf2(password, Convert.FromBase64String(salt), WorkFactor, HashAlgorithmName.SHA256, 32)
 			Return CryptographicOperations.FixedTimeEquals(expected, actual)
 		Catch
 			Return False
