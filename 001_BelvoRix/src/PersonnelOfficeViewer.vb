@@ -96,7 +96,7 @@ Friend NotInheritable Class PersonnelOfficeViewer
         }
         Using stream = entry.Open(), reader = XmlReader.Create(stream, settings)
             While reader.Read()
-                If reader.NodeType = XmlNodeType.Text Then buffer.Append(reader.Value)
+                If reader.NodeType = XmlNodeType.Text OrElse reader.NodeType = XmlNodeType.SignificantWhitespace Then buffer.Append(reader.Value)
                 If reader.NodeType = XmlNodeType.EndElement AndAlso reader.LocalName = paragraphName Then buffer.AppendLine()
             End While
         End Using
