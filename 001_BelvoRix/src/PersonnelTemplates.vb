@@ -91,7 +91,7 @@ Friend NotInheritable Class PersonnelTemplates
                     ' name. Any added, archived or missing row makes the sets differ, and the
                     ' publish is refused. The lookup uses the submitted scope, so an editor that
                     ' holds ids none of which are live under that scope also fails.
-                    Dim expected = (From r As DataRow In fields.Rows Select CStr(r("Id"))).Where(Function(v) v <> "").ToHashSet(StringComparer.Ordinal)
+                    Dim expected = (From r As DataRow In fields.Rows Select Convert.ToString(r("Id"))).Where(Function(v) v <> "").ToHashSet(StringComparer.Ordinal)
                     expected.UnionWith(removedIds)
                     Dim actual = (From r As DataRow In Database.Table(c, "SELECT Id FROM PersonnelFieldTemplates WHERE FormName=@old AND ScopeKind=@s AND ScopeValue=@v AND Archived=0",
                         "@old", oldName, "@s", scopeKind, "@v", scopeValue).Rows Select CStr(r("Id"))).ToHashSet(StringComparer.Ordinal)
