@@ -306,10 +306,10 @@ Friend NotInheritable Class ShiftEditor
             AddHandler week.Click, Sub()
                                        ' Weeks are counted in 7-day blocks from first, not by
                                        ' calendar week. For example, a day 10 days after first
-                                       ' gives an offset of 10, and 10 \ 7 * 7 = 7, so dates first
+                                       ' gives an offset of 10, and (10 \ 7) * 7 = 7, so dates first
                                        ' + 7 through first + 13 are checked. A day before first
                                        ' clamps to the first block.
-                                       Dim startOffset = Math.Max(0, (day.Date - first.Date).Days), weekStart = first.AddDays(startOffset \ 7 * 7)
+                                       Dim startOffset = Math.Max(0, (day.Date - first.Date).Days), weekStart = first.AddDays((startOffset \ 7) * 7)
                                        For Each button In dateButtons
                                            button.Checked = CDate(button.Tag) >= weekStart AndAlso CDate(button.Tag) < weekStart.AddDays(7)
                                        Next
@@ -447,7 +447,7 @@ Friend NotInheritable Class ShiftEditor
                                      End Sub
         ' Enter triggers the save button's click, which sets OK. Escape triggers the cancel
         ' button, which closes the dialog with Cancel.
-        cancelButton.DialogResult = DialogResult.Cancel : AcceptButton = saveButton : CancelButton = cancelButton
+        cancelButton.DialogResult = DialogResult.Cancel : AcceptButton = saveButton : Me.CancelButton = cancelButton
         ' The first preview run sets the summary, preview colors and save button state from the
         ' initial values before the dialog is shown.
         updatePreview()

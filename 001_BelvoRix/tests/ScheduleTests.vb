@@ -30,6 +30,13 @@ Public Class ScheduleTests
         ' An overnight shift ending before the next day's start is not an overlap.
         WorkforceStore.SaveShift(admin, 0, employee, first.AddDays(2), "1900", "0500", "Night")
         Assert.Equal(3, WorkforceStore.Shifts(admin, employee, first, first.AddDays(3)).Rows.Count)
+        ' The shift editor's "This week" picks the 7-day block holding its day; Escape cancels it.
+        Using editor As New ShiftEditor(Nothing, first.AddDays(10), "Casey Morgan", first, 28, True)
+            editor.Show()
+            DialogWatch.Click(editor, "This week")
+            Assert.Equal(Enumerable.Range(7, 7).Select(Function(d) first.AddDays(d)), editor.SelectedDates)
+            Assert.Equal("Cancel", editor.CancelButton?.DialogResult.ToString())
+        End Using
     End Sub
 
     <Fact>
