@@ -175,6 +175,7 @@ Public NotInheritable Class StoreAuth
         Dim creds = PasswordSecurity.Create(password)
         Using scope = Database.OpenScope()
             Dim c = scope.Connection
+            If Not SessionIsCurrent(c, admin) Then Throw New UnauthorizedAccessException()
             ' The PendingWelcome=0 condition is part of the update itself, so a pending account
             ' and a missing account both leave zero rows changed.
             Dim changed = Database.Execute(c, "UPDATE Users SET PasswordSalt=@s,PasswordHash=@h,MustChangePassword=1,FailedLogins=0,LockedUntilUtc=NULL WHERE Id=@id AND PendingWelcome=0", "@s", creds.Item1, "@h", creds.Item2, "@id", userId)
