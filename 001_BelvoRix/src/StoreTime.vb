@@ -1038,7 +1038,7 @@ Public NotInheritable Class StoreTime
                 ElseIf nextStatus = "CommandApproved" Then
                     SignatureStore.Capture(c, s, "Timesheet", sheetId, "Command")
                 ElseIf nextStatus = "PayrollApproved" Then
-                    SignatureStore.Clear(c, "Timesheet", sheetId, "Payroll")
+                    SignatureStore.Capture(c, s, "Timesheet", sheetId, "Payroll")
                 Else
                     SignatureStore.Clear(c, "Timesheet", sheetId, "")
                 End If
