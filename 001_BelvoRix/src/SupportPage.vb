@@ -521,7 +521,8 @@ Public NotInheritable Class SupportPage
                     ' The first rebuild runs once the dialog is shown, when the message panel has
                     ' its real width, because AddBubble sizes bubbles from that width.
                     AddHandler dialog.Shown, Sub()
-                                                 refreshPage.Invoke() : refreshTimer.Start()
+                                                 Try : refreshPage.Invoke() : Catch ex As Exception : UiKit.ErrorBox(ex) : End Try
+                                                 refreshTimer.Start()
                                              End Sub
                     ' ShowDialog blocks until the dialog closes. The timer is stopped right away,
                     ' and the Using disposes it.
