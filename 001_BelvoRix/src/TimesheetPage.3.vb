@@ -121,13 +121,20 @@ Partial Public NotInheritable Class TimesheetPage
                         ' Runs after the section shading so the off-day colouring of the punch
                         ' cell is applied on top of it when the section is not shaded.
                         ApplyPunchLocks(row, record, shaded)
-                        ' The waiting message takes priority over the approved message.
-                        row.Cells("DateLabel").ToolTipText = If(waiting, "Complete section 1 before editing this date.", If(shaded, "Approved section - read only", ""))
+                        ' The waiting message takes priority over the read-only message.
+                        row.Cells("DateLabel").ToolTipText = If(waiting, "Complete section 1 before editing this date.", If(shaded, LockTip(record.WorkDate), ""))
                     End If
                 Next
             End If
         Next
     End Sub
+
+    Private Function LockTip(day As Date) As String
+        If SectionApproval.Locked(approvedThrough, day) OrElse New String() {"SupervisorApproved", "CommandApproved", "PayrollApproved"}.Contains(currentStatus) Then
+            Return "Approved section - read only"
+        End If
+        Return If(currentStatus = "Submitted", "Awaiting review - read only", "Read only")
+    End Function
 
     Private Sub ApplyPunchLocks(row As DataGridViewRow, rec As TimeEntryRecord, sectionLocked As Boolean)
         Dim grid As DataGridView = row.DataGridView
@@ -148,7 +155,7 @@ Partial Public NotInheritable Class TimesheetPage
             End If
             ' Tooltip precedence runs from waiting, to locked, to the off-day hint that points
             ' call-in work to the OT columns.
-            cell.ToolTipText = If(grid Is bottomGrid AndAlso waitingForFirst, "Complete section 1 before editing this date.", If(sectionLocked, "Approved section - read only", If(rec.IsOff, "OFF day - enter call-in work using OT Start / OT End.", "")))
+            cell.ToolTipText = If(grid Is bottomGrid AndAlso waitingForFirst, "Complete section 1 before editing this date.", If(sectionLocked, LockTip(rec.WorkDate), If(rec.IsOff, "OFF day - enter call-in work using OT Start / OT End.", "")))
         Next
     End Sub
 
