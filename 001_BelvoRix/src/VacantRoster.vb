@@ -18,12 +18,12 @@ Public Module VacantRoster
         ' One unit has one current assignment. A leadership appointment ends in acting status
         ' without overwriting the pre-existing permanent assignment recorded for his vacancy.
         Database.Execute(c,
-                         "UPDATE AssignmentHistory SET EndedOn=@day,EndReason='Employment ended' WHERE UnitNumber=@unit AND EndedOn IS NULL",
+                         "UPDATE AssignmentHistory SET IsActing=0,EndedOn=@day,EndReason='Acting assignment superseded by termination' " &
+                         "WHERE UnitNumber=@unit AND IsActing=1 AND " &
+                         "CAST(Id AS INTEGER)=(SELECT MAX(CAST(Id AS INTEGER)) FROM AssignmentHistory WHERE UnitNumber=@unit AND EndedOn IS NULL)",
                          "@unit", unitNumber, "@day", Database.Iso(effective))
         Database.Execute(c,
-                         "UPDATE AssignmentHistory SET IsActing=0,EndedOn=@day,EndReason='Acting assignment superseded by termination' " &
-                         "WHERE UnitNumber=@unit AND EndReason='Acting assignment superseded by termination' AND " &
-                         "CAST(Id AS INTEGER)=(SELECT MAX(CAST(Id AS INTEGER)) FROM AssignmentHistory WHERE UnitNumber=@unit AND EndedOn IS NULL)",
+                         "UPDATE AssignmentHistory SET EndedOn=@day,EndReason='Employment ended' WHERE UnitNumber=@unit AND EndedOn IS NULL",
                          "@unit", unitNumber, "@day", Database.Iso(effective))
         ' The new open row is the vacancy marker, and CloseForHire searches for its StartReason
         ' text. The row keeps the departing employee's title, division and normalized squad.
@@ -45,22 +45,24 @@ Public Module VacantRoster
         ' Reactivation can open or correct the current roster row; it never restores an old unit.
         Database.Execute(c,
                          "UPDATE AssignmentHistory SET EndedOn=@day,EndReason='Unit vacated; superseded by new assignment' " &
-                         "WHERE EmployeeId=@e AND EndedOn IS NULL AND EXISTS(SELECT 1 FROM AssignmentHistory v WHERE v.UnitNumber<>'' AND v.UnitNumber=AssignmentHistory.UnitNumber AND v.EndReason='Vacant unit returned for hiring' AND v.EndedOn IS NULL)",
+                         "WHERE EmployeeId=@e AND EndedOn IS NULL AND EXISTS(SELECT 1 FROM AssignmentHistory v WHERE v.UnitNumber<>'' AND v.UnitNumber=AssignmentHistory.UnitNumber AND v.StartReason='Vacant unit returned for hiring' AND v.EndedOn IS NULL)",
                          "@e", employeeId, "@day", Database.Iso(effective))
         ' Relabels older open 'Assigned to' rows whose numeric Id is below the earliest open
         ' vacancy marker on the same unit. The rows stay open.
         Database.Execute(c,
                          "UPDATE AssignmentHistory SET EndReason='Unit vacated; superseded on current assignment record' " &
                          "WHERE EndedOn IS NULL AND EndReason LIKE 'Assigned to %%' AND CAST(Id AS INTEGER)<" &
-                         "(SELECT MIN(CAST(v.Id AS INTEGER)) FROM AssignmentHistory v WHERE v.UnitNumber<>'' AND v.UnitNumber=AssignmentHistory.UnitNumber AND v.EndReason='Vacant unit returned for hiring' AND v.EndedOn IS NULL)")
+                         "(SELECT MIN(CAST(v.Id AS INTEGER)) FROM AssignmentHistory v WHERE v.UnitNumber<>'' AND v.UnitNumber=AssignmentHistory.UnitNumber AND v.StartReason='Vacant unit returned for hiring' AND v.EndedOn IS NULL)")
         ' The unit number is read after the updates. With no unit number, no backfill row is
         ' written.
         Dim row = Database.Table(c, "SELECT UnitNumber FROM Employees WHERE Id=@id", "@id", employeeId).Rows(0)
         Dim unitNumber = CStr(row("UnitNumber"))
         If String.IsNullOrWhiteSpace(unitNumber) Then Return
 
+        If Database.Table(c, "SELECT 1 FROM AssignmentHistory WHERE EmployeeId=@id AND UnitNumber=@unit AND EndedOn IS NULL", "@id", employeeId, "@unit", unitNumber).Rows.Count > 0 Then Return
+
         ' Copies the employee's current title, division, squad and unit into a new open row. This
-        ' happens on every call where a unit number exists.
+        ' happens only when the employee has no open row on that unit.
         Database.Execute(c,
                          "INSERT INTO AssignmentHistory(EmployeeId,Unit,Division,Squad,UnitNumber,IsActing,StartedOn,EndedOn,StartReason,EndReason,CreatedBy,CreatedUtc) SELECT Id,Title,Division,Squad,UnitNumber,0,@start,NULL,'Filled vacant unit','',@by,@now FROM Employees WHERE Id=@id",
                          "@id", employeeId, "@start", Database.Iso(effective), "@by", s.Id, "@now", Database.NowUtc())
