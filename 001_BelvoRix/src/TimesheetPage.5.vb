@@ -201,13 +201,13 @@ Partial Public NotInheritable Class TimesheetPage
             Dim off = editor.CheckField("Off shift", row.IsOff)
             ' Disables the actual-hours and OT fields while "Off shift" is ticked. It is run once
             ' straight away to match the starting checkbox state.
-            Dim offechange As Action = Sub()
+            Dim offChanged As Action = Sub()
                                            actual.Enabled = Not off.Checked
                                            otStart.Enabled = Not off.Checked
                                            otEnd.Enabled = Not off.Checked
                                        End Sub
-            AddHandler off.CheckedChanged, Sub() offechange()
-            offechange()
+            AddHandler off.CheckedChanged, Sub() offChanged()
+            offChanged()
             Dim reason = editor.TextField("Explanation / notes", row.Reason)
             Dim vacation = editor.NumberField("Vacation", row.Vacation, False)
             Dim holiday = editor.NumberField("Holiday", row.Holiday, False)
