@@ -25,12 +25,12 @@ Friend NotInheritable Class PersonnelStorageForm : Inherits WorkforceForm
         ' The passphrase box and its unlock button are enabled together, and only when a
         ' passphrase vault already exists.
         Dim pt=UiKit.Toolbar(DockStyle.Fill,Nothing) : Dim unlockPassphrase=UiKit.Button("Unlock passphrase",True,160) : unlockPassphrase.Enabled=PersonnelFiles.PassphraseVaultExists() : pass.Enabled=unlockPassphrase.Enabled
-        Dim bee=UiKit.Button("Automatic setup / retry",True,190)
+        Dim automaticSetup=UiKit.Button("Automatic setup / retry",True,190)
         ' The Windows group action is enabled only for the Administrator role; the automatic setup
         ' button stays enabled for everyone.
-        Dim bcert=UiKit.Button("Windows group access",False,184) : bcert.Enabled=(s.Role="Administrator")
+        Dim groupAccess=UiKit.Button("Windows group access",False,184) : groupAccess.Enabled=(s.Role="Administrator")
         pt.WrapContents=True
-        AddHandler bee.Click,Sub()
+        AddHandler automaticSetup.Click,Sub()
             ' If TryAutomaticVault returns False, the handler does nothing further and the dialog
             ' stays open.
             If PersonnelFiles.TryAutomaticVault(s) Then
@@ -43,7 +43,7 @@ Friend NotInheritable Class PersonnelStorageForm : Inherits WorkforceForm
                 End If
             End If
         End Sub
-        AddHandler bcert.Click,Sub()
+        AddHandler groupAccess.Click,Sub()
             Try
                 ' The prompt is prefilled from an environment variable, or empty when the variable
                 ' is not set.
@@ -53,8 +53,8 @@ Friend NotInheritable Class PersonnelStorageForm : Inherits WorkforceForm
                 PersonnelFiles.EnableAutomaticVault(s,sid.Trim()) : DialogResult=DialogResult.OK : Close()
             Catch ex As Exception : UiKit.ErrorBox(ex) : End Try
         End Sub
-        Dim pc=UiKit.Button("Close",False,96) : Dim bcert2=UiKit.Button("Legacy key (optional)",False,174) : bcert2.Enabled=(s.Role="Administrator") : pt.Controls.AddRange({bee,bcert,unlockPassphrase,bcert2,pc})
-        AddHandler bcert2.Click,Sub()
+        Dim closeButton=UiKit.Button("Close",False,96) : Dim legacyKey=UiKit.Button("Legacy key (optional)",False,174) : legacyKey.Enabled=(s.Role="Administrator") : pt.Controls.AddRange({automaticSetup,groupAccess,unlockPassphrase,legacyKey,closeButton})
+        AddHandler legacyKey.Click,Sub()
             Try
                 Dim thumbprint=UiKit.Prompt("Enter the original certificate thumbprint (legacy records only).","Legacy key",If(Environment.GetEnvironmentVariable("TALRENO_PERSONNEL_CERT_THUMBPRINT"),""))
                 If String.IsNullOrWhiteSpace(thumbprint) Then Return
@@ -64,7 +64,7 @@ Friend NotInheritable Class PersonnelStorageForm : Inherits WorkforceForm
             Catch ex As Exception : UiKit.ErrorBox(ex) : End Try
         End Sub
         p.Controls.Add(pt,0,4)
-        AddHandler pc.Click,Sub() Close()
+        AddHandler closeButton.Click,Sub() Close()
         AddHandler unlockPassphrase.Click,Sub()
             ' The passphrase is cleared only after UnlockVault returns; if it throws, the text
             ' stays so the user can correct it, and the error is shown.
