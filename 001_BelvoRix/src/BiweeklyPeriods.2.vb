@@ -52,7 +52,7 @@ Public Module BiweeklyPeriods
                     "@id", attemptId, "@now", Database.NowUtc())
                 If updated = 1 Then
                     Database.Audit(c, Nothing, "PayPeriodCreationBlocked", "PayPeriodGeneration", attemptId, attemptDate, "", "Conflict")
-                    Dim paused = MessageBox.Show(
+                    MessageBox.Show(
                         "Automatic payroll-period creation is paused because " & attemptDate & " overlaps an existing record. Confirm correct official dates before continuing.",
                         "Payroll Cycle Review Required",
                         MessageBoxButtons.OK,
@@ -76,7 +76,7 @@ Public Module BiweeklyPeriods
                 Dim periodId = CType(Database.Scalar(c, "SELECT last_insert_rowid()"), Long)
                 Database.Audit(c, Nothing, "AddPeriod", "PayPeriod", CStr(periodId),
                                Database.Iso(nextStart) & " through " & Database.Iso(nextStart.AddDays(27)), "", "Unconfirmed")
-                Dim udateCount = Database.Execute(c,
+                Database.Execute(c,
                                "UPDATE PayPeriodGenerationLog SET Outcome='Resolved',Reason='Created and locked as an unconfirmed automatic row.',CreatedPeriodId=@period,AttemptedUtc=@now WHERE Id=@id",
                                "@id", attemptId, "@now", Database.NowUtc(), "@period", periodId)
             End If
