@@ -57,7 +57,7 @@ Partial Public NotInheritable Class TimesheetPage
         End If
         ' Precedence runs from approved through the section's last date, or an approved status, to
         ' Submitted, then to open or read-only depending on EditTime.
-        Dim state As String = If(SectionApproval.Locked(approvedThrough, last) OrElse New String() {"SupervisorApproved", "CommandApproved", "PayrollApproved"}.Contains(currentStatus), "Approved / locked", If(currentStatus = "Submitted", "Awaiting review", If(Access.Can(session, "EditTime"), "Open for entries", "Read only")))
+        Dim state As String = If(IsApprovedOn(last), "Approved / locked", If(currentStatus = "Submitted", "Awaiting review", If(Access.Can(session, "EditTime"), "Open for entries", "Read only")))
         ' Sums both hour figures over the given rows; an empty section shows 0h for each.
         Return String.Format("{0}  •  Worked + leave {1:0.##}h  •  Actual duty {2:0.##}h", state, records.Sum(Function(x) x.WorkPlusLeave), records.Sum(Function(x) x.WorkedHours))
     End Function
@@ -129,11 +129,16 @@ Partial Public NotInheritable Class TimesheetPage
         Next
     End Sub
 
+    ''' <summary>
+    ''' True when the day lies inside the approved sections or the whole sheet has an approved
+    ''' status; the section summary and the read-only tooltips share it.
+    ''' </summary>
+    Private Function IsApprovedOn(day As Date) As Boolean
+        Return SectionApproval.Locked(approvedThrough, day) OrElse New String() {"SupervisorApproved", "CommandApproved", "PayrollApproved"}.Contains(currentStatus)
+    End Function
+
     Private Function LockTip(day As Date) As String
-        If SectionApproval.Locked(approvedThrough, day) OrElse New String() {"SupervisorApproved", "CommandApproved", "PayrollApproved"}.Contains(currentStatus) Then
-            Return "Approved section - read only"
-        End If
-        Return If(currentStatus = "Submitted", "Awaiting review - read only", "Read only")
+        Return If(IsApprovedOn(day), "Approved section - read only", If(currentStatus = "Submitted", "Awaiting review - read only", "Read only"))
     End Function
 
     Private Sub ApplyPunchLocks(row As DataGridViewRow, rec As TimeEntryRecord, sectionLocked As Boolean)
